@@ -8,7 +8,7 @@ Friend Class clsGHIDComm
     Public Event OnComm() Implements clsIMSComm.OnComm
     Public Event OnPort(lEvent As clsIMSComm.CommPortEventConstants, ByRef szDeviceName As String) Implements clsIMSComm.OnPort
 
-    Public ReadOnly Property GHIDIO() As GHIDIO Implements clsIMSComm.GHIDIO
+    Public ReadOnly Property GHIDIO() As GHIDIO
         Get
             Return m_oGHIDComm
         End Get

@@ -389,7 +389,7 @@ Friend Class clsGNet : Implements clsIMSComm
   ''' <summary>
   ''' Kept here, not passed to a back-end; SendGNetCMD applies it to each wait.
   ''' </summary>
-  Public Property Timeout As Integer Implements clsIMSComm.Timeout
+  Public Property Timeout As Integer
     Get
       Timeout = Me.m_iTimeout
     End Get
@@ -428,9 +428,9 @@ Friend Class clsGNet : Implements clsIMSComm
         bTarget = System.Text.Encoding.Default.GetBytes(szCMD)
         lLen = bTarget.Length
         If bIsTxChkSum Then
-          ReDim szOutCMD(lLen + 3 + 1)
+          ReDim szOutCMD(lLen + 3)
         Else
-          ReDim szOutCMD(lLen + 1 + 1)
+          ReDim szOutCMD(lLen + 1)
         End If
         Array.Copy(bTarget, 0, szOutCMD, 1, lLen)
         szOutCMD(0) = GNET_STX

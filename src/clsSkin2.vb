@@ -78,7 +78,7 @@ Public Class clsSkin2
     Public Overrides Function GetLanguageValue(ByRef bValue As Byte) As Boolean
         ' The value looked up under "Language" is narrowed to Byte. This function returns True
         ' whatever that value is.
-        bValue = Propertys("Language")
+        bValue = RegisterByte("Language")
         Return True
     End Function
 
@@ -102,15 +102,15 @@ Public Class clsSkin2
         Get
             ' Register value 0 reads as True and every other value, including the default 255,
             ' reads as False. This inverted sense matches TrueValue:=False on the attribute.
-            Return Propertys("NumberInKeypad") = 0
+            Return RegisterByte("NumberInKeypad") = 0
         End Get
         Set(ByVal Value As Boolean)
             ' Only 0 and 255 are ever written here, so a register value other than these two still
             ' reads as False and is replaced by 255 on the next False write.
             If Value = True Then
-                Propertys("NumberInKeypad") = CByte(0)
+                RegisterByte("NumberInKeypad") = CByte(0)
             Else
-                Propertys("NumberInKeypad") = CByte(255)
+                RegisterByte("NumberInKeypad") = CByte(255)
             End If
         End Set
     End Property
@@ -184,7 +184,7 @@ Public Class clsSkin2
         Get
             ' 255 is the only value that shows as Disable; any other register value, even one not
             ' written by this setter, shows as Enable.
-            If Propertys("OutputCardType") = RS232_OUTPUT_INTERFACE Then
+            If RegisterByte("OutputCardType") = RS232_OUTPUT_INTERFACE Then
                 Return iEnableDisableConstants.Disable
             Else
                 Return iEnableDisableConstants.Enable
@@ -195,9 +195,9 @@ Public Class clsSkin2
                 If Value = iEnableDisableConstants.Disable Then
                     ' Disable writes 255 and Enable writes 0, so these are not the enum's own
                     ' integer values (Disable = 0, Enable = 1).
-                    Propertys("OutputCardType") = CByte(RS232_OUTPUT_INTERFACE)
+                    RegisterByte("OutputCardType") = CByte(RS232_OUTPUT_INTERFACE)
                 Else
-                    Propertys("OutputCardType") = CByte(0)
+                    RegisterByte("OutputCardType") = CByte(0)
                 End If
             Catch ex As Exception
 

@@ -84,6 +84,18 @@ Partial Public Class clsSkinBase
 
 #End Region
 
+        ''' <summary>
+        ''' The register byte behind a property of this group, by the property's name.
+        ''' </summary>
+        Protected Property Propertys(ByVal szPropertyName As String) As Byte
+            Get
+                Return RegisterByte(szPropertyName)
+            End Get
+            Set(ByVal Value As Byte)
+                RegisterByte(szPropertyName) = Value
+            End Set
+        End Property
+
 #Region "Byte"
         Protected Property RegisterBit(ByVal szPropertyName As String) As Byte
             Get
