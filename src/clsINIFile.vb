@@ -6,7 +6,7 @@ Imports System.Text
 ''' <summary>
 ''' Reads and edits an INI text file through clsTextFile. Edits copy the file line by line into a
 ''' temp file and rename it over the original, so a failed write leaves the original in place.
-''' Section lookups remember the position after the last found header, and the file watcher
+''' Section lookups remember the position of the last found header, and the file watcher
 ''' invalidates that position when the file changes.
 ''' </summary>
 Public Class clsINIFile
@@ -127,7 +127,7 @@ Public Class clsINIFile
         Dim szTextLine As String = Nothing
         Dim szFoundSectionName As String = Nothing
 
-        ' Scans from the position after the last found header to the end, then, if needed, wraps
+        ' Scans from the position of the last found header to the end, then, if needed, wraps
         ' and rescans the lines before that position. Name matching ignores case.
         FindSection = False
         If Me.m_oTextFile.IsOpenFile = True Then

@@ -2,8 +2,8 @@ Imports System.IO
 
 ''' <summary>
 ''' A text file in the ANSI code page (Encoding.Default), read and written a line at a time for
-''' clsINIFile. Position and ReadLinePos are byte offsets into the file, so a section found once
-''' can be read again from the same place. Lines end in CR LF when written; LF alone is also read
+''' clsINIFile. Position and ReadLinePos are byte offsets into the file, so a section header found
+''' once can be read again from the same place. Lines end in CR LF when written; LF alone is also read
 ''' as a line end.
 ''' </summary>
 Public Class clsTextFile
@@ -74,7 +74,7 @@ Public Class clsTextFile
     End Property
 
     ''' <summary>
-    ''' Byte offset just after the line that ReadLine read last, its line end included.
+    ''' Byte offset of the start of the line that ReadLine read last.
     ''' </summary>
     Public ReadOnly Property ReadLinePos() As Long
         Get
@@ -91,6 +91,7 @@ Public Class clsTextFile
         Dim iByte As Integer
 
         If (m_oStream Is Nothing) OrElse Not (m_oStream.CanRead) Then Return False
+        Dim lLinePos As Long = m_oStream.Position
         iByte = m_oStream.ReadByte()
         If (iByte = -1) Then Return False
         Do Until (iByte = -1) OrElse (iByte = 10)
@@ -99,7 +100,7 @@ Public Class clsTextFile
         Loop
         If (oBytes.Length > 0) AndAlso (oBytes.GetBuffer()(oBytes.Length - 1) = 13) Then oBytes.SetLength(oBytes.Length - 1)
         szLine = System.Text.Encoding.Default.GetString(oBytes.ToArray())
-        m_lReadLinePos = m_oStream.Position
+        m_lReadLinePos = lLinePos
         Return True
     End Function
 
