@@ -194,9 +194,9 @@ Public Class clsSkin2A : Inherits clsSkin2
                     ' Each flag is a case-insensitive substring test, so order and separators
                     ' don't matter. "mifare, felica" turns Felica and Mifare on and EM125K
                     ' off.
-                    .EM125K = InStr(sValue, "EM125K", CompareMethod.Text) > 0
-                    .Felica = InStr(sValue, "Felica", CompareMethod.Text) > 0
-                    .Mifare = InStr(sValue, "Mifare", CompareMethod.Text) > 0
+                    .EM125K = If(InStr(sValue, "EM125K", CompareMethod.Text) > 0, clsSkin2.iEnableDisableConstants.Enable, clsSkin2.iEnableDisableConstants.Disable)
+                    .Felica = If(InStr(sValue, "Felica", CompareMethod.Text) > 0, clsSkin2.iEnableDisableConstants.Enable, clsSkin2.iEnableDisableConstants.Disable)
+                    .Mifare = If(InStr(sValue, "Mifare", CompareMethod.Text) > 0, clsSkin2.iEnableDisableConstants.Enable, clsSkin2.iEnableDisableConstants.Disable)
                 End With
 
                 Return m_oScanCards

@@ -184,9 +184,9 @@ Public Class clsSkin2C_Manufacturer : Inherits clsSkin2C
                 With m_oScanCards
                     ' Matching ignores case and position, so any text without a name turns
                     ' that card type off.
-                    .EM125K = InStr(sValue, "EM125K", CompareMethod.Text) > 0
-                    .Felica = InStr(sValue, "Felica", CompareMethod.Text) > 0
-                    .Mifare = InStr(sValue, "Mifare", CompareMethod.Text) > 0
+                    .EM125K = If(InStr(sValue, "EM125K", CompareMethod.Text) > 0, clsSkin2.iEnableDisableConstants.Enable, clsSkin2.iEnableDisableConstants.Disable)
+                    .Felica = If(InStr(sValue, "Felica", CompareMethod.Text) > 0, clsSkin2.iEnableDisableConstants.Enable, clsSkin2.iEnableDisableConstants.Disable)
+                    .Mifare = If(InStr(sValue, "Mifare", CompareMethod.Text) > 0, clsSkin2.iEnableDisableConstants.Enable, clsSkin2.iEnableDisableConstants.Disable)
                 End With
 
                 Return m_oScanCards
