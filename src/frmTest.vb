@@ -675,11 +675,11 @@ L1:     If Err.Number = 9 And Not (bIsRedim) Then
         ' left Nothing.
         If bIsOK Then
             m_szTKCode = sbTK.ToString
-            ' Track bits must start with eight 0 bits, and GetTrackString must return text with
-            ' bTmp = 0.
+            ' Track bits must start with eight 0 bits, and GetTrackString must return text, which
+            ' it does only when the LRC checks out.
             If (Strings.Left(m_szTKCode, 8) = New String("0"c, 8)) Then
                 szData = GetTrackString(m_szTKCode, bTmp)
-                If Len(szData) > 0 And bTmp = 0 Then
+                If Len(szData) > 0 Then
                     AnalyzeEvent = True
                 End If
             End If
@@ -689,7 +689,7 @@ L1:     If Err.Number = 9 And Not (bIsRedim) Then
                 szTK2 = sbTK2.ToString
                 If (Strings.Left(szTK2, 8) = New String("0"c, 8)) Then
                     szData = GetTrackString(szTK2, bTmp)
-                    If Len(szData) > 0 And bTmp = 0 Then
+                    If Len(szData) > 0 Then
                         m_szTKRAWCode = szTK2
                         AnalyzeEvent = True
                     End If
