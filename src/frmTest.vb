@@ -56,7 +56,7 @@ Partial Friend Class frmTest
         Keys.LShiftKey, Keys.RShiftKey, Keys.LControlKey, Keys.RControlKey, _
         Keys.LMenu, Keys.RMenu, Keys.LWin, Keys.RWin}
     Private m_szModifierKeys() As String = { _
-        "Lift Shift", "Right Shift", "Left Ctrl", "Right Ctrl", _
+        "Left Shift", "Right Shift", "Left Ctrl", "Right Ctrl", _
         "Left Alt", "Right Alt", "Left Win", "Right Win"}
     Private m_iModifierKeyDownFlag As Integer
     Private m_iModifierKeyUpFlag As Integer

@@ -104,7 +104,7 @@ Module modHotKey
           New tagKeyTable(Keys.W, &H11, "W"), _
           New tagKeyTable(Keys.X, &H2D, "X"), _
           New tagKeyTable(Keys.Y, &H15, "Y"), _
-          New tagKeyTable(Keys.Z, &H2D, "Z"), _
+          New tagKeyTable(Keys.Z, &H2C, "Z"), _
           New tagKeyTable(Keys.LWin, &H15B, "Left Window", &HA6), _
           New tagKeyTable(Keys.RWin, &H15C, "Right Window", &HA7), _
           New tagKeyTable(Keys.Apps, &H15D, "Apps"), _

@@ -174,16 +174,18 @@ Public Class TestDialogTests
                                                                      Next
                                                                      WaitFor(Function() oDialog.RichTextBox1.Text.Contains("<CR>"))
                                                                      Pump(400)
+                                                                     Keys.Send(oHook, Windows.Forms.Keys.ShiftKey, &H2A, True)
                                                                      Keys.Send(oHook, Keys.ControlKey, &H1D, True)
-                                                                     Keys.Send(oHook, Windows.Forms.Keys.A, &H1E, True)
-                                                                     Keys.Send(oHook, Windows.Forms.Keys.A, &H1E, False)
+                                                                     Keys.Send(oHook, Windows.Forms.Keys.Z, &H2C, True)
+                                                                     Keys.Send(oHook, Windows.Forms.Keys.Z, &H2C, False)
                                                                      Keys.Send(oHook, Keys.ControlKey, &H1D, False)
+                                                                     Keys.Send(oHook, Windows.Forms.Keys.ShiftKey, &H2A, False)
                                                                      WaitFor(Function() oDialog.RichTextBox1.Text.Contains("[Combo Key]"))
                                                                      Pump(100)
                                                                  End Sub, szNotice)
                            Assert.Contains("[Keyboard Data]", szText)
                            Assert.Contains("0a<CR>", szText)
-                           Assert.Contains("{Left Ctrl}+A", szText)
+                           Assert.Contains("{Left Shift}+{Left Ctrl}+Z", szText)
                        Finally
                            CloseMain(oForm)
                        End Try
