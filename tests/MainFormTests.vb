@@ -24,16 +24,13 @@ Public Class MainFormTests
         Ui.Run(Sub()
                    NewMachine()
                    File.WriteAllText(PortsFile, "COM5=127.0.0.1:1" & vbLf & "COM9=127.0.0.1:2" & vbLf)
-                   Dim oForm As frmMain = OpenMain()
-                   Try
+                   WithMain(Sub(oForm)
                        Assert.Equal("RFID Configure V1.0R0", oForm.Text)
                        Assert.Equal({"Auto", "COM5 - 127.0.0.1:1", "COM9 - 127.0.0.1:2"}, oForm.cboPorts.Items.Cast(Of String)().ToArray())
                        Assert.Equal("Auto", oForm.cboPorts.Text)
                        Assert.False(oForm.ButtonRead.Enabled Or oForm.ButtonWrite.Enabled Or oForm.ButtonTest.Enabled Or oForm.ButtonOpen.Enabled)
                        Assert.True(oForm.ButtonScan.Enabled)
-                   Finally
-                       CloseMain(oForm)
-                   End Try
+                   End Sub)
                End Sub)
     End Sub
 
@@ -42,8 +39,7 @@ Public Class MainFormTests
         Ui.Run(Sub()
                    NewMachine()
                    Using oReader As New Reader("COM3", "PGM-T1234", "FL20", "V2.10R5")
-                       Dim oForm As frmMain = OpenMain()
-                       Try
+                       WithMain(Sub(oForm)
                            oForm.ButtonScan.PerformClick()
                            Assert.Equal("Read Registers OK!", Status(oForm))
                            Dim oSkin As clsSkin2 = Assert.IsType(Of clsSkin2)(oForm.PropertyGrid1.SelectedObject)
@@ -53,9 +49,7 @@ Public Class MainFormTests
                            Assert.Equal("Buzzer On", oSkin.Buzzer)
                            Assert.StartsWith("COM3 - ", oForm.cboPorts.Text)
                            Assert.True(oForm.ButtonWrite.Enabled)
-                       Finally
-                           CloseMain(oForm)
-                       End Try
+                       End Sub)
                    End Using
                End Sub)
     End Sub
@@ -66,8 +60,7 @@ Public Class MainFormTests
                    NewMachine()
                    Using oReader As New Reader("COM4", "PGM-T1234", "FL20", "V2.10R5")
                        File.AppendAllText(PortsFile, "COM6=127.0.0.1:1" & vbLf)
-                       Dim oForm As frmMain = OpenMain()
-                       Try
+                       WithMain(Sub(oForm)
                            SelectPort(oForm, "COM6")
                            oForm.ButtonScan.PerformClick()
                            Assert.Equal("Device is not found!", Status(oForm))
@@ -78,9 +71,7 @@ Public Class MainFormTests
                            oForm.ButtonScan.PerformClick()
                            Assert.IsType(Of clsSkin2)(oForm.PropertyGrid1.SelectedObject)
                            Assert.Equal("COM4", CType(oForm.PropertyGrid1.SelectedObject, clsSkinBase).ConnectTo)
-                       Finally
-                           CloseMain(oForm)
-                       End Try
+                       End Sub)
                    End Using
                End Sub)
     End Sub
@@ -117,8 +108,7 @@ Public Class MainFormTests
         Ui.Run(Sub()
                    NewMachine()
                    Using oReader As New Reader("COM3", "PGM-T1234", "FL20", "V2.10R5")
-                       Dim oForm As frmMain = OpenMain()
-                       Try
+                       WithMain(Sub(oForm)
                            oForm.ButtonScan.PerformClick()
                            Dim oSkin As Object = oForm.PropertyGrid1.SelectedObject
                            TypeDescriptor.GetProperties(oSkin)("Buzzer").SetValue(oSkin, "Buzzer Off")
@@ -132,9 +122,7 @@ Public Class MainFormTests
                            oForm.ButtonRead.PerformClick()
                            Assert.Equal("Read Registers OK!", Status(oForm))
                            Assert.Equal(0, Registers(oForm)(128))
-                       Finally
-                           CloseMain(oForm)
-                       End Try
+                       End Sub)
                    End Using
                End Sub)
     End Sub
@@ -146,28 +134,22 @@ Public Class MainFormTests
                    Dim szRegisters As String = Path.GetTempFileName()
                    File.WriteAllText(szRegisters, "[RFIDRegisters]" & vbLf & "Registers = FFFF00" & vbLf)
                    Using oReader As New Reader("COM3", "PGM-T1234", "FL20", "V2.10R5", szRegisters)
-                       Dim oForm As frmMain = OpenMain()
-                       Try
+                       WithMain(Sub(oForm)
                            oForm.ButtonScan.PerformClick()
                            Assert.Equal(0, Registers(oForm)(2))
                            oForm.ButtonDefault.PerformClick()
                            Assert.Equal("Write Registers OK", Status(oForm))
                            Assert.Contains("Register 2: 00 -> FF", oReader.Output)
                            Assert.Equal(255, Registers(oForm)(2))
-                       Finally
-                           CloseMain(oForm)
-                       End Try
+                       End Sub)
                    End Using
                    Using oReader As New Reader("COM4", "PGM-X9", "PCR330", "V1.00R1")
-                       Dim oForm As frmMain = OpenMain()
-                       Try
+                       WithMain(Sub(oForm)
                            oForm.ButtonScan.PerformClick()
                            Assert.True(oForm.ButtonDefault.Enabled)
                            oForm.ButtonDefault.PerformClick()
                            Assert.Equal("Can't load default file!", Status(oForm))
-                       Finally
-                           CloseMain(oForm)
-                       End Try
+                       End Sub)
                    End Using
                End Sub)
     End Sub
@@ -238,8 +220,7 @@ Public Class MainFormTests
     Public Sub PortsPlugInAndRemove()
         Ui.Run(Sub()
                    NewMachine()
-                   Dim oForm As frmMain = OpenMain()
-                   Try
+                   WithMain(Sub(oForm)
                        Dim oReader As New Reader("COM8", "PGM-T1234", "FL20", "V2.10R5")
                        Assert.True(WaitFor(Function() oForm.cboPorts.Items.Count = 2))
                        Assert.Equal("COM8(" & oForm.cboPorts.Items(1).Substring(7) & ") is plug-in", Status(oForm))
@@ -256,9 +237,7 @@ Public Class MainFormTests
                        Assert.Null(oForm.PropertyGrid1.SelectedObject)
                        Assert.False(oForm.ButtonWrite.Enabled)
                        Assert.Equal("Auto", oForm.cboPorts.Text)
-                   Finally
-                       CloseMain(oForm)
-                   End Try
+                   End Sub)
                End Sub)
     End Sub
 

@@ -30,8 +30,7 @@ Public Class ProtocolTests
     Public Sub SetRegisterSendsHexCommandAndRetries()
         Ui.Run(Sub()
                    NewMachine()
-                   Dim oForm As frmMain = OpenMain()
-                   Try
+                   WithMain(Sub(oForm)
                        Dim oFake As FakeComm = FakeComm.Attach(Member(oForm, "m_oGNet"))
                        oFake.Replies.Add(FakeComm.Frame("Z"))
                        oFake.Replies.Add(FakeComm.Frame("A"))
@@ -45,9 +44,7 @@ Public Class ProtocolTests
                        Assert.False(Invoke(oForm, "SetRegister", 5, CByte(&HA)))
                        Assert.Equal(FakeComm.Frame("C05,0A" & "45"), oFake.Sent(0))
                        Assert.Equal(2, oFake.Sent.Count)
-                   Finally
-                       CloseMain(oForm)
-                   End Try
+                   End Sub)
                End Sub)
     End Sub
 
@@ -55,8 +52,7 @@ Public Class ProtocolTests
     Public Sub DumpCountsOnlyTwoMatchingReadsOfWhole256Blocks()
         Ui.Run(Sub()
                    NewMachine()
-                   Dim oForm As frmMain = OpenMain()
-                   Try
+                   WithMain(Sub(oForm)
                        Dim oFake As FakeComm = FakeComm.Attach(Member(oForm, "m_oGNet"))
                        Dim bBlock(255) As Byte
                        bBlock(9) = 9
@@ -79,9 +75,7 @@ Public Class ProtocolTests
                        Next
                        Assert.False(Invoke(oForm, "DumpToReadEx", oArgs))
                        Assert.Equal(4, oFake.Sent.Count)
-                   Finally
-                       CloseMain(oForm)
-                   End Try
+                   End Sub)
                End Sub)
     End Sub
 

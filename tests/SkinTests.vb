@@ -160,8 +160,7 @@ Public Class SkinTests
                               "DeviceSkinCount = 3" & vbLf & "DeviceVersion1 = V1.00R0" & vbLf & "DeviceSkin1 = Skin2A" & vbLf &
                               "DeviceVersion2 = V2.05R0" & vbLf & "DeviceSkin2 = Skin2B" & vbLf & "DeviceVersion3 = V3.00R0" & vbLf &
                               "DeviceSkin3 = Skin4" & vbLf & "[M2]" & vbLf & "DeviceSkin = Skin2C" & vbLf & "[Odd]" & vbLf & "DeviceSkin = Skin9" & vbLf)
-                   Dim oForm As frmMain = OpenMain()
-                   Try
+                   WithMain(Sub(oForm)
                        Dim SkinFor = Function(szName As String, szRom As String, szVersion As String) As clsSkinBase
                                          Invoke(oForm, "SetSkin", szName, szRom, szVersion)
                                          Return Member(oForm, "m_oSkin")
@@ -177,9 +176,7 @@ Public Class SkinTests
                        Assert.IsType(Of clsSkin2C)(SkinFor("M2", "PGM-X", "V1.00R0"))
                        oForm.GetType().GetField("m_bIsManufacturer", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(oForm, True)
                        Assert.IsType(Of clsSkin2C_Manufacturer)(SkinFor("M2", "PGM-X", "V1.00R0"))
-                   Finally
-                       CloseMain(oForm)
-                   End Try
+                   End Sub)
                End Sub)
     End Sub
 
@@ -187,15 +184,12 @@ Public Class SkinTests
     Public Sub StringToVersionReadsMajorMinorRevision()
         Ui.Run(Sub()
                    NewMachine()
-                   Dim oForm As frmMain = OpenMain()
-                   Try
+                   WithMain(Sub(oForm)
                        Assert.Equal(2.010005, CDbl(Invoke(oForm, "StringToVersion", "V2.10R5")), 9)
                        Assert.Equal(2.010005, CDbl(Invoke(oForm, "StringToVersion", "2.10R5")), 9)
                        Assert.Equal(-1.0, Invoke(oForm, "StringToVersion", "V2.10"))
                        Assert.Equal(-1.0, Invoke(oForm, "StringToVersion", "V2R5"))
-                   Finally
-                       CloseMain(oForm)
-                   End Try
+                   End Sub)
                End Sub)
     End Sub
 

@@ -17,7 +17,7 @@ Public Class TestDialogTests
         Dim szNoticeSeen As String = Nothing
         Dim oTimer As New Timer With {.Interval = 300}
         AddHandler oTimer.Tick, Sub()
-                                    For Each oOpen As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+                                    For Each oOpen As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToArray()
                                         If TypeOf oOpen Is frmTest Then
                                             oTimer.Stop()
                                             Try
@@ -48,8 +48,7 @@ Public Class TestDialogTests
         Ui.Run(Sub()
                    NewMachine()
                    Using oReader As New Reader("COM3", "PGM-T1234", "FL20", "V2.10R5")
-                       Dim oForm As frmMain = OpenMain()
-                       Try
+                       WithMain(Sub(oForm)
                            oForm.ButtonScan.PerformClick()
                            Dim szNotice As String = Nothing
                            Dim szText As String = RunTest(oForm, Sub(oDialog)
@@ -59,9 +58,7 @@ Public Class TestDialogTests
                            Assert.Null(szNotice)
                            Assert.Contains("[RS232 Data]", szText)
                            Assert.Contains("12AB<CR><LF>", szText)
-                       Finally
-                           CloseMain(oForm)
-                       End Try
+                       End Sub)
                    End Using
                End Sub)
     End Sub
@@ -70,16 +67,11 @@ Public Class TestDialogTests
     Public Sub CheckMethodOfSkin4CDevice()
         Ui.Run(Sub()
                    NewMachine(vbLf & "[H61]" & vbLf & "DeviceSkin = Skin4C" & vbLf)
-                   File.AppendAllText(SettingsFile, "[General]" & vbLf)
+                   Call New clsINIFile(SettingsFile).SetKeyValue("AutoScan.DeviceNames", "H61", "General", 0)
                    Dim szRegisters As String = Path.GetTempFileName()
                    File.WriteAllText(szRegisters, "Registers = " & New String("F"c, 284) & "02" & vbLf)
                    Using oReader As New Reader("COM3", "PGM-T61", "H61", "V1.00R0", szRegisters)
-                       Dim oForm As frmMain = OpenMain()
-                       Try
-                           Dim oIni As New clsINIFile(SettingsFile)
-                           oIni.SetKeyValue("AutoScan.DeviceNames", "H61", "General", 0)
-                           CloseMain(oForm)
-                           oForm = OpenMain()
+                       WithMain(Sub(oForm)
                            oForm.ButtonScan.PerformClick()
                            Assert.IsType(Of clsSkin4C)(oForm.PropertyGrid1.SelectedObject)
                            Dim oLights As New List(Of Color)
@@ -96,9 +88,7 @@ Public Class TestDialogTests
                            Assert.Contains("=> Successful to check data!(SUM method)", szText)
                            Assert.Contains("=> Failed to check data!(SUM method)", szText)
                            Assert.Equal({Color.FromArgb(0, 192, 0), Color.FromArgb(224, 0, 0)}, oLights)
-                       Finally
-                           CloseMain(oForm)
-                       End Try
+                       End Sub)
                    End Using
                End Sub)
     End Sub
@@ -162,8 +152,7 @@ Public Class TestDialogTests
         Ui.Run(Sub()
                    NewMachine()
                    Using oReader As New Reader("COM3", "PGM-T1234", "FL20", "V2.10R5")
-                       Dim oForm As frmMain = OpenMain()
-                       Try
+                       WithMain(Sub(oForm)
                            oForm.ButtonScan.PerformClick()
                            Dim szNotice As String = Nothing
                            Dim szText As String = RunTest(oForm, Sub(oDialog)
@@ -186,9 +175,7 @@ Public Class TestDialogTests
                            Assert.Contains("[Keyboard Data]", szText)
                            Assert.Contains("0a<CR>", szText)
                            Assert.Contains("{Left Shift}+{Left Ctrl}+Z", szText)
-                       Finally
-                           CloseMain(oForm)
-                       End Try
+                       End Sub)
                    End Using
                End Sub)
     End Sub

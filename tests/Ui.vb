@@ -125,6 +125,18 @@ Friend Module Ui
     End Function
 
     ''' <summary>
+    ''' Runs oAction on frmMain opened as the program opens it, and closes it after.
+    ''' </summary>
+    Sub WithMain(ByVal oAction As Action(Of RFIDConfigure.frmMain))
+        Dim oForm As RFIDConfigure.frmMain = OpenMain()
+        Try
+            oAction(oForm)
+        Finally
+            CloseMain(oForm)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Closes frmMain and its GNetPlus control, whose timer would otherwise go on after the form.
     ''' </summary>
     Sub CloseMain(ByVal oForm As RFIDConfigure.frmMain)
