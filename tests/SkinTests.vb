@@ -86,10 +86,10 @@ Public Class SkinTests
                                                                       Dim oEditor As frmHotKeyUIEditor = oDialog
                                                                       oEditor.RadioButton2.Checked = True
                                                                       Dim oHook As Object = Member(oEditor, "m_oKeyboardHook")
-                                                                      Keys.Send(oHook, Keys.ControlKey, &H1D, True)
-                                                                      Keys.Send(oHook, Windows.Forms.Keys.A, &H1E, True)
-                                                                      Keys.Send(oHook, Windows.Forms.Keys.A, &H1E, False)
-                                                                      Keys.Send(oHook, Keys.ControlKey, &H1D, False)
+                                                                      KeyMessages.Send(oHook, Windows.Forms.Keys.ControlKey, &H1D, True)
+                                                                      KeyMessages.Send(oHook, Windows.Forms.Keys.A, &H1E, True)
+                                                                      KeyMessages.Send(oHook, Windows.Forms.Keys.A, &H1E, False)
+                                                                      KeyMessages.Send(oHook, Windows.Forms.Keys.ControlKey, &H1D, False)
                                                                       oEditor.btnOK.PerformClick()
                                                                   End Sub)
                    oCombo.EditWithEditor()
@@ -260,13 +260,11 @@ End Class
 ''' <summary>
 ''' Key messages as Mono's X11 driver delivers them to a message filter.
 ''' </summary>
-Friend Module Keys
+Friend Module KeyMessages
 
     Sub Send(ByVal oHook As CYTEREN.NF.Hook.KeyboardLowLevelHook, ByVal iKey As Windows.Forms.Keys, ByVal iScanCode As Integer, ByVal bIsDown As Boolean)
         Dim tMessage As Message = Message.Create(IntPtr.Zero, If(bIsDown, &H100, &H101), New IntPtr(iKey), New IntPtr(((iScanCode + 8) << 16) Or 1))
         oHook.PreFilterMessage(tMessage)
     End Sub
-
-    Public Const ControlKey As Windows.Forms.Keys = Windows.Forms.Keys.ControlKey
 
 End Module
