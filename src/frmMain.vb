@@ -284,7 +284,7 @@ Public Class frmMain
                     m_bIsCancel = True
                     ButtonsEnable(False)
                     PropertyGrid1.SelectedObject = Nothing
-                    ShowStatus(szMsg & " is closed & remove", Color.Red, 2000)
+                    ShowStatus(szMsg & " is closed && remove", Color.Red, 2000)
                 End If
         End Select
     End Sub
@@ -749,18 +749,18 @@ Public Class frmMain
                             End If
                         Else
                             szPort = .EnumCommPort(i)
-                            ' Ports containing the last-used name are skipped because they were
-                            ' already tried at i = -1.
-                            If (InStr(szPort, m_szLastCOMPort, CompareMethod.Text) > 0) Then
+                            ' The port with the last-used name, whatever its case, is skipped
+                            ' because it was already tried at i = -1.
+                            If (StrComp(szPort, m_szLastCOMPort, CompareMethod.Text) = 0) Then
                                 Continue For
                             Else
                                 iTargetIndex = i
                             End If
                         End If
 
-                        ProgressBar.Value = ProgressBar.Maximum * (iTargetIndex / iCount)
+                        If (iCount > 0) Then ProgressBar.Value = ProgressBar.Maximum * (iTargetIndex / iCount)
                         bFind = CheckDevice(m_oGNet, szPort, dblData)
-                        ProgressBar.Value = ProgressBar.Maximum * ((iTargetIndex + 0.5) / iCount)
+                        If (iCount > 0) Then ProgressBar.Value = ProgressBar.Maximum * ((iTargetIndex + 0.5) / iCount)
 
                         If (bFind) Or (m_bIsCancel) Then Exit For
                     Next i
