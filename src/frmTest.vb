@@ -458,90 +458,93 @@ L1:     If Err.Number = 9 And Not (bIsRedim) Then
                             Exit For
                         End If
                     Next
-                    iCount = iIndex - iStart
-                    szNumber = System.Text.Encoding.Default.GetString(bInputData, iStart, iCount)
-                    Select Case (m_szCheckMethod)
-                        Case "SUM", "BCC"
-                            iSum = 0
-                            iBCC = 0
-                            bSumCheck = False
-                            bLOBCCCheck = False
-                            ' Every two-character pair except the last is accumulated, and after
-                            ' the loop iIndex points at the last pair, which is the check value.
-                            ' Example "0A050F": SUM is 0x0A+0x05 = 0x0F and BCC is 0x0A Xor 0x05 =
-                            ' 0x0F, so "0F" passes both.
-                            For iIndex = 1 To iCount - 2 Step 2
+                    ' With no hex digit in the data there is no number, and nothing to check.
+                    If (iStart <> -1) Then
+                        iCount = iIndex - iStart
+                        szNumber = System.Text.Encoding.Default.GetString(bInputData, iStart, iCount)
+                        Select Case (m_szCheckMethod)
+                            Case "SUM", "BCC"
+                                iSum = 0
+                                iBCC = 0
+                                bSumCheck = False
+                                bLOBCCCheck = False
+                                ' Every two-character pair except the last is accumulated, and after
+                                ' the loop iIndex points at the last pair, which is the check value.
+                                ' Example "0A050F": SUM is 0x0A+0x05 = 0x0F and BCC is 0x0A Xor 0x05 =
+                                ' 0x0F, so "0F" passes both.
+                                For iIndex = 1 To iCount - 2 Step 2
+                                    szMsg = Mid(szNumber, iIndex, 2)
+
+                                    If (iSum <> -1) Then
+                                        Try
+                                            Select Case (m_szCheckMethod)
+                                                Case "BCC"
+                                                    iSum = (iSum Xor (Val("&H" & szMsg))) And 255
+                                                Case Else
+                                                    iSum = (iSum + Val("&H" & szMsg)) And 255
+                                            End Select
+                                        Catch ex As Exception
+                                            iSum = -1
+                                        End Try
+
+                                    End If
+
+                                    ' This second accumulator reads the pairs with Val as decimal, and
+                                    ' a match through it alone is reported "with DEC".
+                                    If (iBCC <> -1) Then
+                                        Try
+                                            Select Case (m_szCheckMethod)
+                                                Case "BCC"
+                                                    iBCC = (iBCC Xor Val(szMsg)) And 255
+                                                Case Else
+                                                    iBCC = (iBCC + Val(szMsg)) And 255
+                                            End Select
+                                        Catch ex As Exception
+                                            iBCC = -1
+                                        End Try
+                                    End If
+                                Next
                                 szMsg = Mid(szNumber, iIndex, 2)
-
-                                If (iSum <> -1) Then
-                                    Try
-                                        Select Case (m_szCheckMethod)
-                                            Case "BCC"
-                                                iSum = (iSum Xor (Val("&H" & szMsg))) And 255
-                                            Case Else
-                                                iSum = (iSum + Val("&H" & szMsg)) And 255
-                                        End Select
-                                    Catch ex As Exception
-                                        iSum = -1
-                                    End Try
-
-                                End If
-
-                                ' This second accumulator reads the pairs with Val as decimal, and
-                                ' a match through it alone is reported "with DEC".
-                                If (iBCC <> -1) Then
-                                    Try
-                                        Select Case (m_szCheckMethod)
-                                            Case "BCC"
-                                                iBCC = iBCC + ((iBCC Xor Val(szMsg)) And 255)
-                                            Case Else
-                                                iBCC = iBCC + ((iBCC + Val(szMsg)) And 255)
-                                        End Select
-                                    Catch ex As Exception
-                                        iBCC = -1
-                                    End Try
-                                End If
-                            Next
-                            szMsg = Mid(szNumber, iIndex, 2)
-                            Try
-                                If (iSum <> -1) Then
-                                    If Val("&H" & szMsg) = iSum Then
-                                        bSumCheck = True
-                                    Else
-                                        bSumCheck = False
+                                Try
+                                    If (iSum <> -1) Then
+                                        If Val("&H" & szMsg) = iSum Then
+                                            bSumCheck = True
+                                        Else
+                                            bSumCheck = False
+                                        End If
                                     End If
-                                End If
-                            Catch ex As Exception
+                                Catch ex As Exception
 
-                            End Try
-                            Try
-                                If (iBCC <> -1) Then
-                                    If Val(szMsg) = iBCC Then
-                                        bLOBCCCheck = True
-                                    Else
-                                        bLOBCCCheck = False
+                                End Try
+                                Try
+                                    If (iBCC <> -1) Then
+                                        If Val(szMsg) = iBCC Then
+                                            bLOBCCCheck = True
+                                        Else
+                                            bLOBCCCheck = False
+                                        End If
                                     End If
-                                End If
-                            Catch ex As Exception
+                                Catch ex As Exception
 
-                            End Try
+                                End Try
 
-                            ' Either the hex result or the decimal result turns the status green.
-                            ' The hex wording wins when both match.
-                            If bSumCheck Or bLOBCCCheck Then
-                                If bSumCheck AndAlso bLOBCCCheck Then
-                                    ShowMsg("=> Successful to check data!(" & m_szCheckMethod & " method)", Color.Blue, False, True)
-                                ElseIf bSumCheck Then
-                                    ShowMsg("=> Successful to check data!(" & m_szCheckMethod & " method)", Color.Blue, False, True)
+                                ' Either the hex result or the decimal result turns the status green.
+                                ' The hex wording wins when both match.
+                                If bSumCheck Or bLOBCCCheck Then
+                                    If bSumCheck AndAlso bLOBCCCheck Then
+                                        ShowMsg("=> Successful to check data!(" & m_szCheckMethod & " method)", Color.Blue, False, True)
+                                    ElseIf bSumCheck Then
+                                        ShowMsg("=> Successful to check data!(" & m_szCheckMethod & " method)", Color.Blue, False, True)
+                                    Else
+                                        ShowMsg("=> Successful to check data!(" & m_szCheckMethod & " method with DEC)", Color.Blue, False, True)
+                                    End If
+                                    Me.picStatus.Image = My.Resources.Resources.Green
                                 Else
-                                    ShowMsg("=> Successful to check data!(" & m_szCheckMethod & " method with DEC)", Color.Blue, False, True)
+                                    ShowMsg("=> Failed to check data!(" & m_szCheckMethod & " method)", Color.Red, False, True)
+                                    Me.picStatus.Image = My.Resources.Resources.Red
                                 End If
-                                Me.picStatus.Image = My.Resources.Resources.Green
-                            Else
-                                ShowMsg("=> Failed to check data!(" & m_szCheckMethod & " method)", Color.Red, False, True)
-                                Me.picStatus.Image = My.Resources.Resources.Red
-                            End If
-                    End Select
+                        End Select
+                    End If
                 End If
                 ' Each block is closed so the text ends in a blank line. A single trailing CR LF
                 ' gets one more; an existing double one is left alone.
