@@ -1017,6 +1017,8 @@ ErrHandler:
             bParams(1) = (iRegister >> 8) And &HFFS
             bParams(2) = iSize
             bSuccess = SendHIDCMD(&H9, bParams, bResults)
+            ' A reply shorter than iSize counts as a failed read.
+            If bSuccess Then bSuccess = (BytesSize(bResults) >= iSize)
             If bSuccess Then
                 Array.Copy(bResults, 0, bBuffer, iStart, iSize)
             End If

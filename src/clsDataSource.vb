@@ -359,13 +359,13 @@ Public Class clsDataSource
 				If (iByteRit > 0) Then
 					Try
 						If bValues.Length < iByteRit Then ReDim Preserve bValues(iByteRit - 1)
-						Array.Copy(bValues, 0, m_bRegisters, iByteLft, iByteRit)
 						For nPtr = 0 To iByteRit - 1
 							If bValues(nPtr) <> m_bRegisters(iByteLft + nPtr) Then
 								bValueChanged = True
 								Exit For
 							End If
 						Next
+						Array.Copy(bValues, 0, m_bRegisters, iByteLft, iByteRit)
 						If bValueChanged Then
 							RaiseEvent OnValueChanged(Me)
 						End If
@@ -429,10 +429,12 @@ Public Class clsDataSource
 									bMask_Slf = CByte((1 << iLenBits) - 1)
 									bMask_Rit = CByte(255 - bMask_Slf)
 									bNewValue = CByte((m_bRegisters(iByteSlf) And bMask_Rit) Or ((bValues(nPtr) >> (iBitMax And 7)) And bMask_Slf))
+									If m_bRegisters(iByteSlf) <> bNewValue Then bValueChanged = True
 									m_bRegisters(iByteSlf) = CByte(bNewValue)
 									iLenBits = 0
 								Else
 									bNewValue = CByte((m_bRegisters(iByteSlf) And bMask_Rit) Or (bValues(nPtr) >> (iBitMax And 7)))
+									If m_bRegisters(iByteSlf) <> bNewValue Then bValueChanged = True
 									m_bRegisters(iByteSlf) = CByte(bNewValue)
 									iLenBits -= iBitLft
 								End If

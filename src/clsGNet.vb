@@ -421,6 +421,7 @@ Friend Class clsGNet : Implements clsIMSComm
     Me.m_iBusy += 1
     If Not Me.m_bIsSendCMD Then
       Me.m_bIsSendCMD = True
+      Me.m_bIsCancel = False
       If Not szCMD Is Nothing Then lLen = Len(szCMD)
       If lLen > 0 Then
         ' Text becomes bytes through the system ANSI code page, and the reply is decoded the
@@ -462,7 +463,7 @@ Friend Class clsGNet : Implements clsIMSComm
           If .PortOpen Then
             .Output = szOutCMD
             oTimeout.Timeout = Me.m_iTimeout
-            Do Until oTimeout.WaitTimeout
+            Do Until oTimeout.WaitTimeout OrElse Me.m_bIsCancel
               If .InBufferCount > 0 Then
                 bTarget = CType(.Input, Byte())
                 For lIndex = 0 To UBound(bTarget) Step 1
@@ -508,7 +509,8 @@ Friend Class clsGNet : Implements clsIMSComm
             For lIndex = 1 To lCMDLen - 3
               i = (i + CInt(bCMD(lIndex))) And &HFF
             Next
-            If i = Int("&H" & Chr(bCMD(lIndex)) & Chr(bCMD(lIndex + 1))) Then
+            ' Digits that are not hex fail the check like a wrong sum.
+            If IsNumeric("&H" & Chr(bCMD(lIndex)) & Chr(bCMD(lIndex + 1))) AndAlso i = Int("&H" & Chr(bCMD(lIndex)) & Chr(bCMD(lIndex + 1))) Then
               prevalue = System.Text.Encoding.Default.GetString(bCMD, 1, lCMDLen - 3)
               bOK = True
             End If

@@ -142,6 +142,7 @@ Public Class clsINIFile
                 If Me.IsSectionName(szTextLine, szFoundSectionName) = True Then
                     If StrComp(szFoundSectionName, szSectionName, vbTextCompare) = 0 Then
                         Me.m_lSectionPos = Me.m_oTextFile.ReadLinePos
+                        Me.m_szSectionName = szSectionName
                         FindSection = True
                         Exit Do
                     Else
@@ -246,16 +247,14 @@ Public Class clsINIFile
                                 Do
                                     iIndex2 = InStr(iIndex1 + 1, sztempValue, """")
                                     If iIndex2 > iIndex1 Then
-                                        If iIndex2 = iIndex1 + 1 Then
+                                        ' A doubled quote stands for one quote inside the value;
+                                        ' the first single quote closes it.
+                                        If Mid(sztempValue, iIndex2 + 1, 1) = """" Then
                                             iIndex1 = iIndex2 + 1
                                         Else
-                                            If iIndex1 = 1 Then
-                                                iIndex1 = iIndex2
-                                            Else
-                                                sztempValue = Mid(sztempValue, 2, iIndex2 - 2)
-                                                sztempValue = sztempValue.Replace("""""", """")
-                                                Exit Do
-                                            End If
+                                            sztempValue = Mid(sztempValue, 2, iIndex2 - 2)
+                                            sztempValue = sztempValue.Replace("""""", """")
+                                            Exit Do
                                         End If
                                     Else
                                         Exit Do
@@ -833,16 +832,13 @@ Public Class clsINIFile
                         Do
                             iTempIndex = InStr(iIndexPrv + 1, sztempValue, """")
                             If iTempIndex > iIndexPrv Then
-                                If iTempIndex = iIndexPrv + 1 Then
+                                ' As in GetKeyValue, a doubled quote is one quote of the value.
+                                If Mid(sztempValue, iTempIndex + 1, 1) = """" Then
                                     iIndexPrv = iTempIndex + 1
                                 Else
-                                    If iIndexPrv = 1 Then
-                                        iIndexPrv = iTempIndex
-                                    Else
-                                        sztempValue = Mid(sztempValue, 2, iTempIndex - 2)
-                                        sztempValue = sztempValue.Replace("""""", """")
-                                        Exit Do
-                                    End If
+                                    sztempValue = Mid(sztempValue, 2, iTempIndex - 2)
+                                    sztempValue = sztempValue.Replace("""""", """")
+                                    Exit Do
                                 End If
                             Else
                                 Exit Do
@@ -899,6 +895,7 @@ Public Class clsINIFile
             End If
             Me.m_oTextFile.CloseFile()
         Else
+            Me.m_oTextFile.CloseFile()
         End If
     End Function
 

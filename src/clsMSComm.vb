@@ -39,12 +39,12 @@ Friend Class clsMSComm
       ' Errors, such as a number that does not fit a Short, are swallowed and leave the port
       ' number unchanged.
       On Error GoTo L1
-      ' A plain number sets the port without closing an open port, while "COM" plus a number
-      ' closes it first. Val and Math.Round take the leading number, so "COM3" gives 3 and "2.6"
+      ' A plain number sets the port without closing an open port, while "COM" in any case plus
+      ' a number closes it first. Val and Math.Round take the leading number, so "COM3" gives 3 and "2.6"
       ' gives 3. Any other text is ignored.
       If IsNumeric(Value) Then
         Me.m_oMSComm.CommPort = CType(Math.Round(Val(Value)), Short)
-      ElseIf Left(Value, 3) = "COM" Then
+      ElseIf UCase(Left(Value, 3)) = "COM" Then
         With Me.m_oMSComm
           If .PortOpen Then
             Me.PortOpen = False

@@ -127,7 +127,7 @@ Public Class clsSkin4C
                     ' Code 255 is the property's DefaultValue, so the default shows as None.
                     ' Keep the two in step if either changes.
                     .AddItem(255, "None")
-                    .AddItem(2, "Sum")
+                    .AddItem(&H10, "Sum")
                     .AddItem(1, "BCC")
 
                 End With

@@ -113,6 +113,7 @@ Partial Public Class clsSkinBase
 #Region "Variables"
         Private m_oUIValue As Object
         Private m_oSender As PropertyDescriptor
+        Private m_oInstance As Object
         Private m_oEditorService As IWindowsFormsEditorService
         Private m_oOnClickDelegate As OnClick
         Private m_oOnChangedDelegate As OnChanged
@@ -135,7 +136,7 @@ Partial Public Class clsSkinBase
 
 #Region "UITypeEditor"
         ''' <summary>
-        ''' Creates a new editor control on each call from the property's attribute. Without one,
+        ''' Creates the editor control named by the property's attribute once. Without one,
         ''' writable properties on a real instance get Modal and everything else gets None.
         ''' </summary>
         Public Overrides Function GetEditStyle(ByVal oContext As System.ComponentModel.ITypeDescriptorContext) As System.Drawing.Design.UITypeEditorEditStyle
@@ -146,12 +147,15 @@ Partial Public Class clsSkinBase
                     Dim oUITypeEditorAttribute As SkinUITypeEditorAttribute = _
                         CType(oContext.PropertyDescriptor.Attributes(GetType(SkinUITypeEditorAttribute)), SkinUITypeEditorAttribute)
                     If (oUITypeEditorAttribute Is Nothing = False) Then
-                        m_oSkinUITypeEditor = _
-                            CType(System.Activator.CreateInstance(oUITypeEditorAttribute.SkinUITypeEditorType), ISkinUITypeEditor)
-                        AddHandler m_oSkinUITypeEditor.EditorClose, AddressOf m_oSkinUITypeEditor_EditorClose
-                        AddHandler m_oSkinUITypeEditor.OnChagned, AddressOf m_oSkinUITypeEditor_OnChagned
                         m_oOnClickDelegate = oUITypeEditorAttribute.OnClickDelegate
                         m_oOnChangedDelegate = oUITypeEditorAttribute.OnChagnedDelegate
+                        ' An attribute with delegates alone names no control. The WithEvents field
+                        ' wires the control's events through the Handles clauses below, and a
+                        ' control of the named type is kept for the next call.
+                        If (m_oSkinUITypeEditor Is Nothing) OrElse (m_oSkinUITypeEditor.GetType() IsNot oUITypeEditorAttribute.SkinUITypeEditorType) Then
+                            m_oSkinUITypeEditor = _
+                                CType(System.Activator.CreateInstance(oUITypeEditorAttribute.SkinUITypeEditorType), ISkinUITypeEditor)
+                        End If
                     End If
                 Catch ex As Exception
 
@@ -169,7 +173,7 @@ Partial Public Class clsSkinBase
         ''' </summary>
         Public Overrides Function EditValue(ByVal oContext As System.ComponentModel.ITypeDescriptorContext, ByVal oProvider As System.IServiceProvider, ByVal oValue As Object) As Object
 
-            EditValue = Nothing
+            EditValue = oValue
             If (oContext Is Nothing = False _
                 AndAlso oProvider Is Nothing = False _
                 AndAlso oContext.Instance Is Nothing = False) Then
@@ -182,6 +186,7 @@ Partial Public Class clsSkinBase
                 Else
 
                     m_oSender = oContext.PropertyDescriptor
+                    m_oInstance = oContext.Instance
                     If (m_oSkinUITypeEditor Is Nothing = False) Then
 
                         ' The control gets the current value before it is shown. m_oUIValue is
@@ -199,8 +204,8 @@ Partial Public Class clsSkinBase
                             m_oEditorService.CloseDropDown()
                         Else
                             ' The dialog result comes from m_oUIValue, which EditorClose fills in.
-                            ' Only OK or Yes return it. Any other result leaves the return
-                            ' Nothing.
+                            ' Only OK or Yes return it. Any other result returns the value as it
+                            ' was.
                             Select Case m_oEditorService.ShowDialog(m_oSkinUITypeEditor)
                                 Case DialogResult.OK, DialogResult.Yes
                                     EditValue = m_oUIValue
@@ -209,7 +214,7 @@ Partial Public Class clsSkinBase
 
                     ElseIf (m_oOnClickDelegate Is Nothing = False) Then
 
-                        If (m_oSkinUITypeEditor.EditStyle = UITypeEditorEditStyle.DropDown) Then
+                        If (GetEditStyle(oContext) = UITypeEditorEditStyle.DropDown) Then
                             EditValue = MyBase.EditValue(oContext, oProvider, oValue)
                         Else
                             ' The delegate gets the property descriptor as sender and Nothing
@@ -254,7 +259,7 @@ Partial Public Class clsSkinBase
 
             With CType(oSender, ISkinUITypeEditor)
                 If (m_oSender Is Nothing = False) Then
-                    m_oSender.SetValue(Me, .UIValue)
+                    m_oSender.SetValue(m_oInstance, .UIValue)
                 End If
             End With
 

@@ -69,7 +69,8 @@ Public Class frmHotKeyUIEditor
                 RadioButton2.Checked = True
                 ShowComboKey(m_szComboKeyValue)
 
-                m_oKeyboardHook.HookKeyboard()
+                ' Before the form is active, Activated hooks the keyboard instead.
+                If Form.ActiveForm Is Me Then m_oKeyboardHook.HookKeyboard()
             Else
                 m_szStringValue = szValue
                 m_szComboKeyValue = Nothing
@@ -103,7 +104,8 @@ Public Class frmHotKeyUIEditor
 
             szTemp = Trim(szValue)
 
-            If InStr(szTemp, "{") > 0 Then
+            ' As in StringToHotKey, only text starting with "{" is a key sequence.
+            If InStr(szTemp, "{") = 1 Then
                 iPos = InStr(2, szTemp, "}")
 
                 ' The closing brace must be at position 3 or later, searching from position 2. For
@@ -207,7 +209,8 @@ Public Class frmHotKeyUIEditor
                 .SelectionColor = Color.Black
             End With
         Else
-            RichTextBox1.Text = Nothing
+            ' A single key pressed alone has no braces and shows as it is.
+            RichTextBox1.Text = szKeyValue
         End If
 
         Return bolIsComboKey

@@ -65,7 +65,8 @@ Public Class frmMain
 
     Private Sub ButtonExit_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ButtonExit.Click
         m_bIsCancel = True
-        Me.Dispose()
+        ' Close, unlike Dispose, goes through FormClosing, which refuses while m_iBusy is set.
+        Me.Close()
     End Sub
 
     Private Sub frmMain_Click(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Click
@@ -819,8 +820,9 @@ Public Class frmMain
                 If .Visible AndAlso .Enabled Then ButtonRead.Select()
             End With
         Else
+            ButtonScan.Enabled = True
             With ButtonScan
-                If .Visible AndAlso .Enabled Then ButtonRead.Select()
+                If .Visible AndAlso .Enabled Then .Select()
             End With
             PropertyGrid1.SelectedObject = Nothing
             ShowStatus("Device is not found!", Color.Red, 5000)

@@ -694,6 +694,7 @@ L1:     If Err.Number = 9 And Not (bIsRedim) Then
                     szData = GetTrackString(szTK2, bTmp)
                     If Len(szData) > 0 Then
                         m_szTKRAWCode = szTK2
+                        m_szTKCode = szTK2
                         AnalyzeEvent = True
                     End If
                 End If

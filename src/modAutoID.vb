@@ -189,6 +189,7 @@ Friend Module modAutoID
             For nLoop As Short = 1 To 4
                 szLast = Nothing
                 nReaded = 0
+                bLRC = 0
                 Select Case nLoop
                     Case 1 'JIS2
                         nIndex = InStr(1, szTKData, "11111111", CompareMethod.Text)
@@ -392,6 +393,8 @@ Friend Module modAutoID
                         BitToValue = BitToValue Or CInt(1)
                     Case "0"
                     Case Else
+                        ' The shift made for this character is taken back.
+                        BitToValue >>= 1
                         Exit For
                 End Select
             Next
@@ -403,6 +406,7 @@ Friend Module modAutoID
                         BitToValue = BitToValue Or CInt(1)
                     Case "0"
                     Case Else
+                        BitToValue >>= 1
                         Exit For
                 End Select
             Next

@@ -383,7 +383,7 @@ Module modHotKey
         Else
             ' Plain text uses the system ANSI code page, the same encoding StringToHotKey uses for
             ' text not starting with "{".
-            sBuffer.Append(Encoding.Default.GetString(bHotKeys, 0, nLen))
+            If nLen > 0 Then sBuffer.Append(Encoding.Default.GetString(bHotKeys, 0, nLen))
 
         End If
 
@@ -424,7 +424,7 @@ Module modHotKey
         Dim bHotKeys() As Byte = Nothing
         Dim i As Integer
         Dim nLen As Integer
-        ' Holds at most ten codes; an eleventh raises IndexOutOfRangeException.
+        ' Sized below to the text's length, which no sequence yields more codes than.
         Dim bBuffer(9) As Byte
         Dim nComboKeyLen As Integer
         Dim bIsCombineKey As Boolean
@@ -454,6 +454,7 @@ Module modHotKey
             If nLen > 0 Then
                 If (Left(sHotKey, 1) = "{") Then
                     nComboKeyLen = 0
+                    ReDim bBuffer(nLen)
                     sBuffer = New StringBuilder()
                     bIsCombineKey = False
                     bIsSurfixKey = False
@@ -487,6 +488,7 @@ Module modHotKey
                                         ' Ctrl}" therefore ends with &HAA.
                                         If (bIsControlKey) Then
                                             bIsModifierKey = False
+                                            bIsControlKey = False
                                             bIsTempComboOptionKey = True
                                             szKey = Nothing
                                         Else
@@ -517,11 +519,13 @@ Module modHotKey
                                             bIsTempComboOptionKey = True
                                             szKey = Nothing
                                         Else
-                                            ' Elsewhere, a "+" is held in bIsControlKey until the
-                                            ' next character decides its meaning.
-                                            bIsControlKey = True
+                                            ' Inside a name, such as "Keypad +", the "+" is part
+                                            ' of the name.
+                                            sBuffer.Append(szKey)
                                         End If
                                     Else
+                                        ' Elsewhere, a "+" is held in bIsControlKey until the
+                                        ' next character decides its meaning.
                                         bIsControlKey = True
                                     End If
                                 Case Else
@@ -561,6 +565,9 @@ Module modHotKey
                                 bBuffer(nComboKeyLen) = bKey
                                 nComboKeyLen = nComboKeyLen + 1
                                 sBuffer = New StringBuilder()
+                                ' A release counts for this name alone; the next modifier is a
+                                ' press again.
+                                bIsModifierKey = True
                             End If
                             bIsSurfixKey = False
                             bIsCombineKey = False
@@ -570,7 +577,7 @@ Module modHotKey
                             End If
                         End If
                     Next
-                    ' Copies only the filled part of the ten-byte buffer.
+                    ' Copies only the filled part of the buffer.
                     If nComboKeyLen > 0 Then
                         ReDim bHotKeys(0 To nComboKeyLen - 1)
                         Array.Copy(bBuffer, bHotKeys, nComboKeyLen)

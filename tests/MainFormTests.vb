@@ -92,10 +92,11 @@ Public Class MainFormTests
                    Using oReader As New Reader("COM2", "PGM-T1234", "FL20", "V2.10R5")
                        Dim oForm As frmMain = OpenMain()
                        Dim oTimer As New Timer With {.Interval = 300}
+                       Dim oButton As Button = oForm.ButtonCancel
                        AddHandler oTimer.Tick, Sub()
                                                    oTimer.Stop()
                                                    Assert.True(oForm.ButtonCancel.Visible)
-                                                   oForm.ButtonCancel.PerformClick()
+                                                   oButton.PerformClick()
                                                End Sub
                        Try
                            oTimer.Start()
@@ -103,6 +104,13 @@ Public Class MainFormTests
                            Assert.Equal("Device is not found!", Status(oForm))
                            Assert.False(oForm.ButtonCancel.Visible)
                            Assert.DoesNotContain("Command: V", oReader.Output)
+
+                           ' Exit during the scan cancels it; the window stays until the scan ends.
+                           oButton = oForm.ButtonExit
+                           oTimer.Start()
+                           oForm.ButtonScan.PerformClick()
+                           Assert.False(oForm.IsDisposed)
+                           Assert.Equal("Device is not found!", Status(oForm))
                        Finally
                            oTimer.Dispose()
                            CloseMain(oForm)

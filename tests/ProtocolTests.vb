@@ -18,12 +18,14 @@ Public Class ProtocolTests
         Assert.Equal(FakeComm.Frame("AB83"), oFake.Sent(1))
         oFake.Replies(0) = FakeComm.Frame("AB84")
         Assert.Null(oGNet.SendGNetCMD("AB", True, True))
+        oFake.Replies(0) = FakeComm.Frame("ABZZ")
+        Assert.Null(oGNet.SendGNetCMD("AB", True, True))
         oFake.Replies(0) = Text.Encoding.ASCII.GetBytes(Chr(2) & "A")
         Assert.Null(oGNet.SendGNetCMD("V"))
 
         oGNet.PortOpen = False
         Assert.Null(oGNet.SendGNetCMD("V"))
-        Assert.Equal(4, oFake.Sent.Count)
+        Assert.Equal(5, oFake.Sent.Count)
     End Sub
 
     <Fact>

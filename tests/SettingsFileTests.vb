@@ -24,6 +24,7 @@ Public Class SettingsFileTests
             "[General]" & vbCrLf & "LastCOMPort = COM3" & vbCrLf & ";Old = 1" & vbCrLf &
             vbCrLf & "[FL20]" & vbLf & "DeviceSkin = Skin2" & vbLf & "Path = C:\\new\tx" & vbLf & "[Other]" & vbLf & "LastCOMPort = COM9"))
         Assert.Equal("COM3", Value(oINIFile, "lastcomport", "general"))
+        Assert.Equal("COM3", Value(oINIFile, "LastCOMPort", Nothing))
         Assert.Equal("Skin2", Value(oINIFile, "DeviceSkin", "FL20"))
         Assert.Equal("C:\new" & vbTab & "x", Value(oINIFile, "Path", "FL20"))
         Assert.Equal("COM3", Value(oINIFile, "LastCOMPort", "General"))
@@ -44,7 +45,9 @@ Public Class SettingsFileTests
         Assert.True(oINIFile.SetKeyValue("registers", "XY", "RFIDRegisters", 0))
         Assert.True(oINIFile.SetKeyValue("Module", "FL20", "RFIDRegisters", 0))
         Assert.True(oINIFile.SetKeyValue("Name", "a" & vbCrLf & "b", "Other", 0))
-        Assert.Equal({"[RFIDRegisters]", "Registers = XY", "Module = FL20", "", "[Other]", "Name = a\nb"}, File.ReadAllLines(szPath))
+        Assert.True(oINIFile.SetKeyValue("Spaced", " a ", "Other", 0))
+        Assert.Equal({"[RFIDRegisters]", "Registers = XY", "Module = FL20", "", "[Other]", "Name = a\nb", "Spaced = "" a """}, File.ReadAllLines(szPath))
+        Assert.Equal(" a ", Value(oINIFile, "Spaced", "Other"))
         Assert.Equal("FL20", Value(oINIFile, "Module", "RFIDRegisters"))
         Assert.Equal("a" & vbCrLf & "b", Value(oINIFile, "Name", "Other"))
         Assert.False(File.Exists(szPath & ".tmp"))

@@ -147,7 +147,7 @@ Public Class SkinTests
         Assert.Equal(&H53, oSource(140))
         Assert.Equal("None", oSkin.Propertys("CheckMethod"))
         GridContext.Edit(oSkin, "CheckMethod", "Sum")
-        Assert.Equal(2, oSource(142))
+        Assert.Equal(&H10, oSource(142))
         Assert.Equal("Sum", CType(oSkin, clsSkinBase).Propertys("CheckMethod"))
         Assert.Null(oSkin.Propertys("Unknown"))
         Assert.Null(New clsSkin4(oSource).Propertys("CheckMethod"))
@@ -207,6 +207,12 @@ Public Class SkinTests
         oSource.RegisterBoolean(3.3) = False
         Assert.Equal(&HF2, oSource(3))
 
+        Dim iChanges As Integer = 0
+        AddHandler oSource.OnValueChanged, Sub() iChanges += 1
+        oSource.RegisterBytes(0.0, 2.0) = New Byte() {1, 2}
+        oSource.RegisterBytes(0.0, 2.0) = New Byte() {1, 2}
+        Assert.Equal(1, iChanges)
+
         oSource.RegisterBufferHex = "ABC"
         Assert.Equal(New Byte() {&HAB, &HC, &H5F}, oSource.RegisterBytes(0, 3))
         Assert.StartsWith("AB0C5FF2FF", oSource.RegisterBufferHex)
@@ -253,6 +259,13 @@ Public Class SkinTests
         Assert.True(bIsComboKey)
         Assert.Equal("ab", modHotKey.HotKeyToString(New Byte() {97, 98, 0, 99}, bIsComboKey))
         Assert.False(bIsComboKey)
+        Assert.Equal("", modHotKey.HotKeyToString(modHotKey.StringToHotKey(""), bIsComboKey))
+
+        For Each bKeys As Byte() In {New Byte() {&HB3}, New Byte() {&HA2, &H41, &HAA, &HA0, &H42, &HA8}}
+            Assert.Equal(bKeys, modHotKey.StringToHotKey(modHotKey.HotKeyToString(bKeys, bIsComboKey)))
+        Next
+        Assert.Equal(New Byte() {&HA2, &H41, &HAA, &HA0, &H42}, modHotKey.StringToHotKey("{Left Ctrl}+A+{Left Ctrl}{Left Shift}b"))
+        Assert.Equal(12, modHotKey.StringToHotKey("{Enter}ABCDEFGHIJK").Length)
     End Sub
 
 End Class

@@ -69,7 +69,7 @@ Public Class TestDialogTests
                    NewMachine(vbLf & "[H61]" & vbLf & "DeviceSkin = Skin4C" & vbLf)
                    Call New clsINIFile(SettingsFile).SetKeyValue("AutoScan.DeviceNames", "H61", "General", 0)
                    Dim szRegisters As String = Path.GetTempFileName()
-                   File.WriteAllText(szRegisters, "Registers = " & New String("F"c, 284) & "02" & vbLf)
+                   File.WriteAllText(szRegisters, "Registers = " & New String("F"c, 284) & "10" & vbLf)
                    Using oReader As New Reader("COM3", "PGM-T61", "H61", "V1.00R0", szRegisters)
                        WithMain(Sub(oForm)
                            oForm.ButtonScan.PerformClick()
@@ -158,6 +158,17 @@ Public Class TestDialogTests
         Assert.Contains("[TK2 Data]", szText)
         Assert.Contains("Len=2, Decode Type = ABA", szText)
         Assert.Contains("Data=;12?", szText)
+
+        ' Data that holds only between the clock's falling and rising edges decodes from the
+        ' second buffer.
+        oEvents = New List(Of clsIMSComm.CommEventConstants) From {clsIMSComm.CommEventConstants.comEvCD}
+        For Each szBit As Char In modAutoID.GetABAData("12")
+            oEvents.Add(clsIMSComm.CommEventConstants.comEvCTS)
+            If szBit = "1"c Then oEvents.Add(clsIMSComm.CommEventConstants.comEvDSR)
+            oEvents.Add(clsIMSComm.CommEventConstants.comEvCTS)
+            If szBit = "1"c Then oEvents.Add(clsIMSComm.CommEventConstants.comEvDSR)
+        Next
+        Assert.Contains("Data=;12?", LineOutput(oEvents))
     End Sub
 
     <Fact>
