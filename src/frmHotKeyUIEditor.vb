@@ -69,8 +69,7 @@ Public Class frmHotKeyUIEditor
                 RadioButton2.Checked = True
                 ShowComboKey(m_szComboKeyValue)
 
-                ' Before the form is active, Activated hooks the keyboard instead.
-                If Form.ActiveForm Is Me Then m_oKeyboardHook.HookKeyboard()
+                m_oKeyboardHook.HookKeyboard()
             Else
                 m_szStringValue = szValue
                 m_szComboKeyValue = Nothing
