@@ -510,7 +510,8 @@ Friend Class clsGNet : Implements clsIMSComm
               i = (i + CInt(bCMD(lIndex))) And &HFF
             Next
             ' Digits that are not hex fail the check like a wrong sum.
-            If IsNumeric("&H" & Chr(bCMD(lIndex)) & Chr(bCMD(lIndex + 1))) AndAlso i = Int("&H" & Chr(bCMD(lIndex)) & Chr(bCMD(lIndex + 1))) Then
+            Dim szSum As String = "&H" & Chr(bCMD(lIndex)) & Chr(bCMD(lIndex + 1))
+            If IsNumeric(szSum) AndAlso i = Int(szSum) Then
               prevalue = System.Text.Encoding.Default.GetString(bCMD, 1, lCMDLen - 3)
               bOK = True
             End If

@@ -40,8 +40,8 @@ Friend Class clsMSComm
       ' number unchanged.
       On Error GoTo L1
       ' A plain number sets the port without closing an open port, while "COM" in any case plus
-      ' a number closes it first. Val and Math.Round take the leading number, so "COM3" gives 3 and "2.6"
-      ' gives 3. Any other text is ignored.
+      ' a number closes it first. Val and Math.Round take the leading number, so "COM3" gives 3
+      ' and "2.6" gives 3. Any other text is ignored.
       If IsNumeric(Value) Then
         Me.m_oMSComm.CommPort = CType(Math.Round(Val(Value)), Short)
       ElseIf UCase(Left(Value, 3)) = "COM" Then

@@ -425,7 +425,7 @@ Module modHotKey
         Dim i As Integer
         Dim nLen As Integer
         ' Sized below to the text's length, which no sequence yields more codes than.
-        Dim bBuffer(9) As Byte
+        Dim bBuffer() As Byte
         Dim nComboKeyLen As Integer
         Dim bIsCombineKey As Boolean
         Dim bIsControlKey As Boolean
