@@ -299,7 +299,7 @@ Public Class clsSkin2
     ''' followed by a 255 terminator.
     ''' </summary>
     <RegisterAttribute(Register:=112, RegisterCount:=16, DefaultValue:=Nothing), Description("Hot Key output a string(Maximum length is 16 byte) or a combo key"), DisplayName("Hot Key"), Category("HIDIO")> _
-    <SkinUITypeEditorAttribute(GetType(frmHotKeyUIEditor)), Editor(GetType(clsSkinBase.clsSkingUITypeEditor), GetType(UITypeEditor))> _
+    <SkinUITypeEditorAttribute(GetType(frmHotKeyUIEditor)), Editor(GetType(clsSkinBase.clsSkinUITypeEditor), GetType(UITypeEditor))> _
     Public Property HotKey() As String
         Get
             Dim bData() As Byte

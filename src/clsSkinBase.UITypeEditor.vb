@@ -12,19 +12,19 @@ Partial Public Class clsSkinBase
         Inherits Attribute
 
 #Region "Variables"
-        Private m_oOnChangedDelegate As clsSkingUITypeEditor.OnChanged = Nothing
-        Private m_oOnClickDelegate As clsSkingUITypeEditor.OnClick = Nothing
+        Private m_oOnChangedDelegate As clsSkinUITypeEditor.OnChanged = Nothing
+        Private m_oOnClickDelegate As clsSkinUITypeEditor.OnClick = Nothing
         Private m_oUITypeEditorType As Type = Nothing
 #End Region
 
 #Region "Constructors"
 
-        Public Sub New(ByRef oOnClickDelegate As clsSkingUITypeEditor.OnClick)
+        Public Sub New(ByRef oOnClickDelegate As clsSkinUITypeEditor.OnClick)
             m_oOnClickDelegate = oOnClickDelegate
         End Sub
 
-        Public Sub New(ByRef oOnClickDelegate As clsSkingUITypeEditor.OnClick, _
-                       ByVal oOnChangedDelegate As clsSkingUITypeEditor.OnChanged)
+        Public Sub New(ByRef oOnClickDelegate As clsSkinUITypeEditor.OnClick, _
+                       ByVal oOnChangedDelegate As clsSkinUITypeEditor.OnChanged)
             m_oOnClickDelegate = oOnClickDelegate
             m_oOnChangedDelegate = oOnChangedDelegate
         End Sub
@@ -38,7 +38,7 @@ Partial Public Class clsSkinBase
             m_oUITypeEditorType = oSkinUITypeEditorType
         End Sub
 
-        Public Sub New(ByVal oSkinUITypeEditorType As Type, ByVal oOnChangedDelegate As clsSkingUITypeEditor.OnChanged)
+        Public Sub New(ByVal oSkinUITypeEditorType As Type, ByVal oOnChangedDelegate As clsSkinUITypeEditor.OnChanged)
             m_oUITypeEditorType = oSkinUITypeEditorType
             m_oOnChangedDelegate = oOnChangedDelegate
         End Sub
@@ -47,20 +47,20 @@ Partial Public Class clsSkinBase
 
 #Region "Properties"
 
-        Public Property OnChagnedDelegate() As clsSkingUITypeEditor.OnChanged
+        Public Property OnChangedDelegate() As clsSkinUITypeEditor.OnChanged
             Get
                 Return m_oOnChangedDelegate
             End Get
-            Set(ByVal value As clsSkingUITypeEditor.OnChanged)
+            Set(ByVal value As clsSkinUITypeEditor.OnChanged)
                 m_oOnChangedDelegate = value
             End Set
         End Property
 
-        Public Property OnClickDelegate() As clsSkingUITypeEditor.OnClick
+        Public Property OnClickDelegate() As clsSkinUITypeEditor.OnClick
             Get
                 Return m_oOnClickDelegate
             End Get
-            Set(ByVal value As clsSkingUITypeEditor.OnClick)
+            Set(ByVal value As clsSkinUITypeEditor.OnClick)
                 m_oOnClickDelegate = value
             End Set
         End Property
@@ -81,12 +81,12 @@ Partial Public Class clsSkinBase
 
 #Region "clsSkinBase.ISkinUITypeEditor"
     ''' <summary>
-    ''' The control raises OnChagned for live updates and EditorClose to finish editing. UIValue
+    ''' The control raises OnChanged for live updates and EditorClose to finish editing. UIValue
     ''' carries the value in and out.
     ''' </summary>
     Public Interface ISkinUITypeEditor
 
-        Event OnChagned(ByVal oSender As Object, ByVal oEvent As System.EventArgs)
+        Event OnChanged(ByVal oSender As Object, ByVal oEvent As System.EventArgs)
 
         Event EditorClose(ByVal oSender As Object, ByVal oEvent As System.EventArgs)
 
@@ -99,8 +99,8 @@ Partial Public Class clsSkinBase
     End Interface
 #End Region
 
-#Region "clsSkinBase.clsSkingUITypeEditor"
-    Public Class clsSkingUITypeEditor
+#Region "clsSkinBase.clsSkinUITypeEditor"
+    Public Class clsSkinUITypeEditor
         Inherits UITypeEditor
 
 #Region "Delegate function need to implement by new skin type editor control"
@@ -148,7 +148,7 @@ Partial Public Class clsSkinBase
                         CType(oContext.PropertyDescriptor.Attributes(GetType(SkinUITypeEditorAttribute)), SkinUITypeEditorAttribute)
                     If (oUITypeEditorAttribute Is Nothing = False) Then
                         m_oOnClickDelegate = oUITypeEditorAttribute.OnClickDelegate
-                        m_oOnChangedDelegate = oUITypeEditorAttribute.OnChagnedDelegate
+                        m_oOnChangedDelegate = oUITypeEditorAttribute.OnChangedDelegate
                         ' An attribute with delegates alone names no control. The WithEvents field
                         ' wires the control's events through the Handles clauses below, and a
                         ' control of the named type is kept for the next call.
@@ -255,7 +255,7 @@ Partial Public Class clsSkinBase
         ''' setting changes before the editor closes. Before the first EditValue, nothing is
         ''' written.
         ''' </summary>
-        Private Sub m_oSkinUITypeEditor_OnChagned(ByVal oSender As Object, ByVal oEvent As System.EventArgs) Handles m_oSkinUITypeEditor.OnChagned
+        Private Sub m_oSkinUITypeEditor_OnChanged(ByVal oSender As Object, ByVal oEvent As System.EventArgs) Handles m_oSkinUITypeEditor.OnChanged
 
             With CType(oSender, ISkinUITypeEditor)
                 If (m_oSender Is Nothing = False) Then

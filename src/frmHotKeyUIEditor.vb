@@ -26,8 +26,8 @@ Public Class frmHotKeyUIEditor
 
     Public Event EditorClose(ByVal Sender As Object, _
                  ByVal e As EventArgs) Implements clsSkinBase.ISkinUITypeEditor.EditorClose
-    Public Event OnChagned(ByVal Sender As Object, _
-                            ByVal e As EventArgs) Implements clsSkinBase.ISkinUITypeEditor.OnChagned
+    Public Event OnChanged(ByVal Sender As Object, _
+                            ByVal e As EventArgs) Implements clsSkinBase.ISkinUITypeEditor.OnChanged
 
 
     Private WithEvents m_oKeyboardHook As New KeyboardLowLevelHook
@@ -141,15 +141,11 @@ Public Class frmHotKeyUIEditor
     End Sub
 
     Protected Overrides Sub WndProc(ByRef tMsg As System.Windows.Forms.Message)
-        Dim iMsg As Integer
-
         ' The base handler runs first; on WM_CHILDACTIVATE the hook is removed and the form
         ' hidden.
         MyBase.WndProc(tMsg)
 
-        iMsg = tMsg.Msg
-
-        Select Case iMsg
+        Select Case tMsg.Msg
             Case WM_CHILDACTIVATE
                 m_oKeyboardHook.UnHookKeyboard()
                 Me.Visible = False
@@ -293,93 +289,93 @@ Public Class frmHotKeyUIEditor
     End Sub
 
     Private Sub m_oKeyboardHook_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles m_oKeyboardHook.KeyDown
-        Dim szModifyKeys As StringBuilder
-        Dim szBackupKeys As StringBuilder
+        Dim sbModifyKeys As StringBuilder
+        Dim sbBackupKeys As StringBuilder
         Dim iFlags As KeyboardLowLevelHook.iModifierKeyConstants
         Dim szKey As String
         Dim tKeyInfo As KeyboardLowLevelHook.tagKeybdInfoStructure
 
-        szModifyKeys = New StringBuilder
-        szBackupKeys = New StringBuilder
+        sbModifyKeys = New StringBuilder
+        sbBackupKeys = New StringBuilder
         iFlags = m_oKeyboardHook.CurrentModifierKeyFlags
 
         ' A nonzero And result counts as True, so each set flag adds its modifier.
         If iFlags And KeyboardLowLevelHook.iModifierKeyConstants.vb1LeftCtrlMask Then
-            With szModifyKeys
+            With sbModifyKeys
                 .Append("{Left Ctrl}+")
             End With
 
-            With szBackupKeys
+            With sbBackupKeys
                 .Insert(0, "+{Left Ctrl}")
             End With
         End If
 
         If iFlags And KeyboardLowLevelHook.iModifierKeyConstants.vb1RightCtrlMask Then
-            With szModifyKeys
+            With sbModifyKeys
                 .Append("{Right Ctrl}+")
             End With
 
-            With szBackupKeys
+            With sbBackupKeys
                 .Insert(0, "+{Right Ctrl}")
             End With
         End If
 
         If iFlags And KeyboardLowLevelHook.iModifierKeyConstants.vb1LeftShiftMask Then
-            With szModifyKeys
+            With sbModifyKeys
                 .Append("{Left Shift}+")
             End With
 
-            With szBackupKeys
+            With sbBackupKeys
                 .Insert(0, "+{Left Shift}")
             End With
         End If
 
         If iFlags And KeyboardLowLevelHook.iModifierKeyConstants.vb1RightShiftMask Then
-            With szModifyKeys
+            With sbModifyKeys
                 .Append("{Right Shift}+")
             End With
 
-            With szBackupKeys
+            With sbBackupKeys
                 .Insert(0, "+{Right Shift}")
             End With
         End If
 
         If iFlags And KeyboardLowLevelHook.iModifierKeyConstants.vb1LeftAltMask Then
-            With szModifyKeys
+            With sbModifyKeys
                 .Append("{Left Alt}+")
             End With
 
-            With szBackupKeys
+            With sbBackupKeys
                 .Insert(0, "+{Left Alt}")
             End With
         End If
 
         If iFlags And KeyboardLowLevelHook.iModifierKeyConstants.vb1RightAltMask Then
-            With szModifyKeys
+            With sbModifyKeys
                 .Append("{Right Alt}+")
             End With
 
-            With szBackupKeys
+            With sbBackupKeys
                 .Insert(0, "+{Right Alt}")
             End With
         End If
 
         If iFlags And KeyboardLowLevelHook.iModifierKeyConstants.vb1LeftWindowMask Then
-            With szModifyKeys
+            With sbModifyKeys
                 .Append("{Left Window}+")
             End With
 
-            With szBackupKeys
+            With sbBackupKeys
                 .Insert(0, "+{Left Window}")
             End With
         End If
 
         If iFlags And KeyboardLowLevelHook.iModifierKeyConstants.vb1RightWindowMask Then
-            With szModifyKeys
+            With sbModifyKeys
                 .Append("{Right Window}+")
             End With
 
-            With szBackupKeys
+            With sbBackupKeys
                 .Insert(0, "+{Right Window}")
             End With
         End If
@@ -401,7 +397,7 @@ Public Class frmHotKeyUIEditor
                 ' Names longer than one character are braced, so "F1" becomes "{F1}" while "A"
                 ' stays bare.
                 szKey = ScanCodeToString(tKeyInfo.iScanCode)
-                With szModifyKeys
+                With sbModifyKeys
                     If Len(szKey) > 1 Then
                         .Append("{")
                         .Append(szKey)
@@ -416,7 +412,7 @@ Public Class frmHotKeyUIEditor
         ' modifiers again in reverse. For example, Left Ctrl + Left Shift + A gives "{Left
         ' Ctrl}+{Left Shift}+A+{Left Shift}+{Left Ctrl}", and Left Ctrl alone gives "{Left
         ' Ctrl}++{Left Ctrl}".
-        m_szComboKeyValue = szModifyKeys.ToString & szBackupKeys.ToString
+        m_szComboKeyValue = sbModifyKeys.ToString & sbBackupKeys.ToString
 
         ShowComboKey(m_szComboKeyValue)
 
