@@ -503,12 +503,12 @@ Public Class frmMain
                     End If
             End Select
 
-            LoadUSB300ConverList(szDeviceName)
+            LoadUSB300ConverterList(szDeviceName)
         End If
     End Sub
 
-    Private Sub LoadUSB300ConverList(ByVal szDevice As String)
-        Dim iPositiob As Integer
+    Private Sub LoadUSB300ConverterList(ByVal szDevice As String)
+        Dim iPosition As Integer
         Dim szDefaultOption As String = Nothing
         Dim szOption As String = Nothing
         Dim szValues() As String
@@ -518,9 +518,9 @@ Public Class frmMain
         ' lookup is given the General value, or "255,0,4,2,1,3", as its default.
         m_oINIFile.GetKeyValue("USB300.Language.Convert", szDefaultOption, "255,0,4,2,1,3", "General")
         If (Not (m_oINIFile.GetKeyValue("USB300.Language.Convert", szOption, szDefaultOption, szDevice))) Then
-            iPositiob = InStr(szDevice, "-")
-            If (iPositiob > 0) Then
-                m_oINIFile.GetKeyValue("USB300.Language.Convert", szOption, szDefaultOption, Strings.Left(szDevice, iPositiob - 1))
+            iPosition = InStr(szDevice, "-")
+            If (iPosition > 0) Then
+                m_oINIFile.GetKeyValue("USB300.Language.Convert", szOption, szDefaultOption, Strings.Left(szDevice, iPosition - 1))
             End If
         End If
 
@@ -556,7 +556,7 @@ Public Class frmMain
         Dim bFind As Boolean
         Dim i As Integer
         Dim ii As Integer
-        Dim iProgress As Integer
+        Dim iIndex As Integer
         Dim szRetValue As String
         Dim szDeviceName As String = "FL20"
         Dim iBaseProgress As Integer
@@ -612,10 +612,10 @@ Public Class frmMain
                             Else
                                 szRetValue = Mid(szRetValue, 2)
                             End If
-                            iProgress = InStr(szRetValue, ",")
-                            If (iProgress > 0) Then
-                                m_oDataSource.FirmwareIdentity = Mid(szRetValue, 1, iProgress - 1)
-                                m_oDataSource.FirmwareVersion = Mid(szRetValue, iProgress + 1)
+                            iIndex = InStr(szRetValue, ",")
+                            If (iIndex > 0) Then
+                                m_oDataSource.FirmwareIdentity = Mid(szRetValue, 1, iIndex - 1)
+                                m_oDataSource.FirmwareVersion = Mid(szRetValue, iIndex + 1)
                                 If (InStr(m_oDataSource.FirmwareVersion, ".") <> 0) Then
                                     bFind = True
                                 End If
@@ -652,13 +652,13 @@ Public Class frmMain
                                     ' Matching is case-insensitive and uses the configured order.
                                     ' The configured name, not the full reply, becomes the skin
                                     ' lookup key.
-                                    For iProgress = 0 To m_szFindDeviceNames.Length - 1
-                                        If (InStr(szRetValue, m_szFindDeviceNames(iProgress), CompareMethod.Text) > 0) Then
-                                            szDeviceName = m_szFindDeviceNames(iProgress)
+                                    For iIndex = 0 To m_szFindDeviceNames.Length - 1
+                                        If (InStr(szRetValue, m_szFindDeviceNames(iIndex), CompareMethod.Text) > 0) Then
+                                            szDeviceName = m_szFindDeviceNames(iIndex)
                                             bFind = True
                                             Exit For
                                         End If
-                                    Next iProgress
+                                    Next iIndex
                                 End If
 
                                 If (bFind) Then
@@ -1011,7 +1011,7 @@ Public Class frmMain
         Dim bOK As Boolean = False
         Dim bRegisters() As Byte = Nothing
         Dim bCompare() As Byte = Nothing
-        Dim bData As Boolean = True
+        Dim bUSB300OK As Boolean = True
 
         bRegisters = m_oDataSource.RegisterBuffer
 
@@ -1052,20 +1052,20 @@ Public Class frmMain
                 Dim bCheckOK As Boolean
                 Dim bRegisterValue As Byte
                 Dim lBaudRate As Integer
-                Dim bLanguageVaue As Byte
+                Dim bLanguageValue As Byte
                 Dim bLanguageBaseOffset As Byte
 
                 ShowStatus("Writing Registers for " & m_oGNet.CommPort)
                 If Not (m_oSkin.GetBaudrateValue(lBaudRate)) Then lBaudRate = 9600
 
-                If m_oSkin.GetLanguageValue(bLanguageVaue) Then
+                If m_oSkin.GetLanguageValue(bLanguageValue) Then
                     bLanguageBaseOffset = 0
                     ' The language byte stored is an index into the converter list, not the
                     ' language value itself. An exact match wins and ends the search. Without one,
                     ' the last entry equal to the default byte is used. If neither is present,
                     ' index 0 is used.
                     For i = 0 To m_iUSB300LanguageConverterListCount - 1
-                        If (m_bUSB300LanguageConverterList(i) = bLanguageVaue) Then
+                        If (m_bUSB300LanguageConverterList(i) = bLanguageValue) Then
                             bLanguageBaseOffset = i
                             Exit For
                         ElseIf (m_bUSB300LanguageConverterList(i) = m_bUSB300LanguageConverterDefault) Then
@@ -1074,12 +1074,12 @@ Public Class frmMain
                     Next i
 
                     bGHIDInfo(0) = 0
-                    ' bData is a Boolean flag here. It goes False when the USB300 step starts and
-                    ' turns True only once the info is verified or written. That makes three
-                    ' outcomes: OK, register failure, or "Fail(USB300)", which can only happen
-                    ' after every register write succeeded. If the skin gives no language value,
-                    ' the step is skipped and bData stays True.
-                    bData = Not (bData)
+                    ' bUSB300OK goes False when the USB300 step starts and turns True only once the
+                    ' info is verified or written. That makes three outcomes: OK, register failure,
+                    ' or "Fail(USB300)", which can only happen after every register write
+                    ' succeeded. If the skin gives no language value, the step is skipped and
+                    ' bUSB300OK stays True.
+                    bUSB300OK = Not (bUSB300OK)
                     With m_oGHIDComm.GHIDIO
                         If (.USB300IsKeyboardExist) Then
                             bGHIDInfo(1) = 1
@@ -1099,8 +1099,8 @@ Public Class frmMain
                         ' The info is read back in the same two chunks it is written in (3 bytes
                         ' at offset 0, then 4 at offset 3). Flash is erased and rewritten only
                         ' when the stored bytes differ, so an unchanged setup causes no erase. If
-                        ' the HID port is not open, bData stays False and the result reads as a
-                        ' USB300 failure.
+                        ' the HID port is not open, bUSB300OK stays False and the result reads as
+                        ' a USB300 failure.
                         If .PortOpen Then
                             bCheckOK = .USB300GetRegister(0, bGHIDInfoCheck, 0, 3)
                             If (bCheckOK) Then
@@ -1118,20 +1118,20 @@ Public Class frmMain
                                 If (.USB300EraseFlash(0)) Then
                                     If (.USB300SetRegister(0, bGHIDInfo, 0, 3)) AndAlso
                                        (.USB300SetRegister(3, bGHIDInfo, 3, 4)) Then
-                                        bData = True
+                                        bUSB300OK = True
                                     End If
                                 End If
                             Else
-                                bData = True
+                                bUSB300OK = True
                             End If
                         End If
                     End With
                 End If
             End If
 
-            If (bOK) AndAlso (bData) Then
+            If (bOK) AndAlso (bUSB300OK) Then
                 ShowStatus("Write Registers OK", Color.Blue, 2000)
-            ElseIf (bData) Then
+            ElseIf (bUSB300OK) Then
                 ShowStatus("Write Registers Fail", Color.Red, 2000)
             Else
                 ShowStatus("Write Registers Fail(USB300)", Color.Red, 2000)
@@ -1206,8 +1206,8 @@ Public Class frmMain
 
     Private Sub ButtonTest_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonTest.Click
         Dim bOK As Boolean = False
-        Dim bRS232Enable As Boolean
-        Dim bCTSFlowControl As Boolean
+        Dim bRTSEnable As Boolean
+        Dim bHIDBreak As Boolean
         Dim iLen As Integer = 26
         Dim iLowLen As Integer
         Dim iHighLen As Integer
@@ -1218,7 +1218,7 @@ Public Class frmMain
         Dim szCheckMethod As String = Nothing
         Dim szMagneticEncode As String = "ABA"
         Dim bPty As Byte
-        Dim bCodeLen As Integer = 5
+        Dim iCodeLen As Integer = 5
 
         Try
             If Not (m_oSkin Is Nothing) Then
@@ -1248,21 +1248,21 @@ Public Class frmMain
                 ' and anything else, ABA included, uses 5-bit codes with flag 1.
                 Select Case UCase(szMagneticEncode)
                     Case "7-BIT"
-                        bCodeLen = 7
+                        iCodeLen = 7
                         bPty = 1
                     Case "JIS II"
-                        bCodeLen = 8
+                        iCodeLen = 8
                         bPty = 0
                     Case Else
-                        bCodeLen = 5
+                        iCodeLen = 5
                         bPty = 1
                 End Select
-                ' Sets bit bCodeLen-1 of the code, for example adding 16 for 5-bit codes.
-                If GetPty(iLowLen, bPty) = 1 Then iLowLen = iLowLen Or 2 ^ (bCodeLen - 1)
-                If GetPty(iHighLen, bPty) = 1 Then iHighLen = iHighLen Or 2 ^ (bCodeLen - 1)
-                ' Right-padded with zeros and cut to exactly bCodeLen characters.
-                szMagneticSS = Strings.Left(ToBitStrRev(iLowLen) & "00000000", bCodeLen)
-                szMagneticES = Strings.Left(ToBitStrRev(iHighLen) & "00000000", bCodeLen)
+                ' Sets bit iCodeLen-1 of the code, for example adding 16 for 5-bit codes.
+                If GetPty(iLowLen, bPty) = 1 Then iLowLen = iLowLen Or 2 ^ (iCodeLen - 1)
+                If GetPty(iHighLen, bPty) = 1 Then iHighLen = iHighLen Or 2 ^ (iCodeLen - 1)
+                ' Right-padded with zeros and cut to exactly iCodeLen characters.
+                szMagneticSS = Strings.Left(ToBitStrRev(iLowLen) & "00000000", iCodeLen)
+                szMagneticES = Strings.Left(ToBitStrRev(iHighLen) & "00000000", iCodeLen)
                 szCheckMethod = m_oSkin.Propertys("CheckMethod")
             End If
         Catch
@@ -1280,13 +1280,13 @@ Public Class frmMain
         With m_oGNet
             ' RTSEnable is turned off for the test and restored afterwards. The HID port's Break
             ' is set only while that port is open, and is restored the same way.
-            bRS232Enable = .RTSEnable
+            bRTSEnable = .RTSEnable
             .RTSEnable = False
         End With
 
         With m_oGHIDComm
             If (.PortOpen) Then
-                bCTSFlowControl = .Break
+                bHIDBreak = .Break
                 .Break = True
             End If
         End With
@@ -1297,10 +1297,10 @@ Public Class frmMain
 
         With m_oGHIDComm
             If (.PortOpen) Then
-                .Break = bCTSFlowControl
+                .Break = bHIDBreak
             End If
         End With
-        m_oGNet.RTSEnable = bRS232Enable
+        m_oGNet.RTSEnable = bRTSEnable
     End Sub
 
 End Class
