@@ -116,7 +116,7 @@ Friend Class clsGNet : Implements clsIMSComm
             .PortOpen = False
             System.Threading.Thread.Sleep(150)
           End If
-          For i As Integer = 0 To Me.m_iMSCommCount - 1 Step 1
+          For i As Integer = 0 To Me.m_iMSCommCount - 1
             If Me.m_oMSComms(i).IsMyCommPort(value) Then
               Me.m_oMSComm = Me.m_oMSComms(i)
               Exit For
@@ -171,16 +171,16 @@ Friend Class clsGNet : Implements clsIMSComm
   ''' Same refresh rule as EnumCommPort, but returns the port class stored at the same index.
   ''' </summary>
   Public Function EnumCommPortEx(ByVal Index As Integer) As String Implements clsIMSComm.EnumCommPortEx
-    Dim prevalue As String = Nothing
+    Dim szRet As String = Nothing
     If Index = 0 Then
       If Math.Abs(Environment.TickCount - Me.m_iPortListTickCount) > 100 Then
         Me.NumberOfCommPorts()
       End If
     End If
     If Index < Me.m_iPortCount Then
-      prevalue = Me.m_szPortClasss(Index)
+      szRet = Me.m_szPortClasss(Index)
     End If
-    Return prevalue
+    Return szRet
   End Function
 
   ''' <summary>
@@ -188,18 +188,18 @@ Friend Class clsGNet : Implements clsIMSComm
   ''' the cached names without refreshing the cache, and no match gives Nothing.
   ''' </summary>
   Public Function EnumCommPortEx(ByRef Index As String) As String Implements clsIMSComm.EnumCommPortEx
-    Dim prevalue As String = Nothing
+    Dim szRet As String = Nothing
     If IsNumeric(Index) Then
-      prevalue = EnumCommPortEx(CInt(Index))
+      szRet = EnumCommPortEx(CInt(Index))
     Else
-      For i As Integer = 0 To Me.m_iPortCount - 1 Step 1
+      For i As Integer = 0 To Me.m_iPortCount - 1
         If StrComp(Me.m_szPorts(i), Index, CompareMethod.Text) = 0 Then
-          prevalue = Me.m_szPortClasss(i)
+          szRet = Me.m_szPortClasss(i)
           Exit For
         End If
       Next
     End If
-    Return prevalue
+    Return szRet
   End Function
 
   Public Property EOFEnable() As Boolean Implements clsIMSComm.EOFEnable
@@ -284,10 +284,10 @@ Friend Class clsGNet : Implements clsIMSComm
     Dim szPorts As New System.Text.StringBuilder
     Dim szPortClasss As New System.Text.StringBuilder
     Me.m_iPortCount = 0
-    For i As Integer = 0 To Me.m_iMSCommCount - 1 Step 1
+    For i As Integer = 0 To Me.m_iMSCommCount - 1
       With Me.m_oMSComms(i)
         Dim iCount As Integer = .NumberOfCommPorts
-        For j As Integer = 0 To iCount - 1 Step 1
+        For j As Integer = 0 To iCount - 1
           If szPorts.Length > 0 Then
             szPorts.Append(vbNullChar)
             szPortClasss.Append(vbNullChar)
@@ -406,16 +406,15 @@ Friend Class clsGNet : Implements clsIMSComm
   ''' progress.
   ''' </summary>
   Public Function SendGNetCMD(ByRef szCMD As String, Optional ByVal bIsRxChkSum As Boolean = False, Optional ByVal bIsTxChkSum As Boolean = False) As String
-    Dim prevalue As String = Nothing
-    Dim i As Integer
+    Dim szRet As String = Nothing
+    Dim iSum As Integer
     Dim lLen As Integer
-    Dim szOutCMD() As Byte
+    Dim bOutCMD() As Byte
     Dim bOK As Boolean
     Dim bTarget() As Byte
     Dim bCMD() As Byte
     Dim lIndex As Integer
     Dim lCMDLen As Integer
-    Dim sbRET As New Text.StringBuilder
     Dim oTimeout As New clsTimeout
     bOK = False
     Me.m_iBusy += 1
@@ -429,44 +428,44 @@ Friend Class clsGNet : Implements clsIMSComm
         bTarget = System.Text.Encoding.Default.GetBytes(szCMD)
         lLen = bTarget.Length
         If bIsTxChkSum Then
-          ReDim szOutCMD(lLen + 3)
+          ReDim bOutCMD(lLen + 3)
         Else
-          ReDim szOutCMD(lLen + 1)
+          ReDim bOutCMD(lLen + 1)
         End If
-        Array.Copy(bTarget, 0, szOutCMD, 1, lLen)
-        szOutCMD(0) = GNET_STX
+        Array.Copy(bTarget, 0, bOutCMD, 1, lLen)
+        bOutCMD(0) = GNET_STX
         If bIsTxChkSum Then
           ' The checksum is the byte sum of the command text modulo 256, sent as two upper-case
           ' hex digits. Example: "AB" gives 0x41 + 0x42 = 0x83, sent as "8" and "3".
-          For lIndex = 0 To UBound(bTarget) Step 1
-            i = (i + CInt(bTarget(lIndex))) And &HFF
+          For lIndex = 0 To UBound(bTarget)
+            iSum = (iSum + bTarget(lIndex)) And &HFF
           Next
-          szOutCMD(lLen + 1) = CByte(i >> 4)
-          szOutCMD(lLen + 2) = CByte(i And &HF)
+          bOutCMD(lLen + 1) = CByte(iSum >> 4)
+          bOutCMD(lLen + 2) = CByte(iSum And &HF)
           For lIndex = lLen + 1 To lLen + 2
             ' Nibbles 10 to 15 add 55 to become "A" to "F", and 0 to 9 add 48 to become "0" to
             ' "9".
-            If szOutCMD(lIndex) > 9 Then
-              szOutCMD(lIndex) = CByte(szOutCMD(lIndex) + 55)
+            If bOutCMD(lIndex) > 9 Then
+              bOutCMD(lIndex) = CByte(bOutCMD(lIndex) + 55)
             Else
-              szOutCMD(lIndex) = CByte(szOutCMD(lIndex) + 48)
+              bOutCMD(lIndex) = CByte(bOutCMD(lIndex) + 48)
             End If
           Next
         End If
         ' CR always goes in the last slot of the array.
-        szOutCMD(UBound(szOutCMD)) = GNET_CR
+        bOutCMD(UBound(bOutCMD)) = GNET_CR
         ReDim bCMD(15)
         lCMDLen = 0
         bTarget = Nothing
         With Me.m_oMSComm
           ' With the port closed nothing is sent and bOK stays False.
           If .PortOpen Then
-            .Output = szOutCMD
+            .Output = bOutCMD
             oTimeout.Timeout = Me.m_iTimeout
             Do Until oTimeout.WaitTimeout OrElse Me.m_bIsCancel
               If .InBufferCount > 0 Then
                 bTarget = CType(.Input, Byte())
-                For lIndex = 0 To UBound(bTarget) Step 1
+                For lIndex = 0 To UBound(bTarget)
                   If lCMDLen > UBound(bCMD) Then
                     ReDim Preserve bCMD(lCMDLen + 15 + 1)
                   End If
@@ -501,24 +500,24 @@ Friend Class clsGNet : Implements clsIMSComm
       If bOK AndAlso lCMDLen > 0 Then
         If bIsRxChkSum Then
           bOK = False
-          i = 0
+          iSum = 0
           ' The last two bytes before CR are the hex checksum, and the sum covers bytes 1 to
           ' lCMDLen - 3. When the loop ends, lIndex is lCMDLen - 2, the first digit. Example:
           ' STX "AB83" has lCMDLen 5, the sum 0x83 matches "&H83", and "AB" is returned.
           If lCMDLen > 2 Then
             For lIndex = 1 To lCMDLen - 3
-              i = (i + CInt(bCMD(lIndex))) And &HFF
+              iSum = (iSum + bCMD(lIndex)) And &HFF
             Next
             ' Digits that are not hex fail the check like a wrong sum.
             Dim szSum As String = "&H" & Chr(bCMD(lIndex)) & Chr(bCMD(lIndex + 1))
-            If IsNumeric(szSum) AndAlso i = Int(szSum) Then
-              prevalue = System.Text.Encoding.Default.GetString(bCMD, 1, lCMDLen - 3)
+            If IsNumeric(szSum) AndAlso iSum = Int(szSum) Then
+              szRet = System.Text.Encoding.Default.GetString(bCMD, 1, lCMDLen - 3)
               bOK = True
             End If
           End If
         Else
           ' Without a checksum, everything after STX is returned.
-          prevalue = System.Text.Encoding.Default.GetString(bCMD, 1, lCMDLen - 1)
+          szRet = System.Text.Encoding.Default.GetString(bCMD, 1, lCMDLen - 1)
         End If
       End If
       ' Cleared only by the call that set it; a call that found the flag already set leaves it
@@ -526,7 +525,7 @@ Friend Class clsGNet : Implements clsIMSComm
       Me.m_bIsSendCMD = False
     End If
     Me.m_iBusy -= 1
-    Return prevalue
+    Return szRet
   End Function
 
 End Class
