@@ -38,7 +38,7 @@ Friend Class clsMSComm
     Set(ByVal Value As String)
       ' Errors, such as a number that does not fit a Short, are swallowed and leave the port
       ' number unchanged.
-      On Error GoTo L1
+      On Error GoTo ErrHandler
       ' A plain number sets the port without closing an open port, while "COM" in any case plus
       ' a number closes it first. Val and Math.Round take the leading number, so "COM3" gives 3
       ' and "2.6" gives 3. Any other text is ignored.
@@ -52,10 +52,10 @@ Friend Class clsMSComm
           .CommPort = CType(Math.Round(Val(Mid(Value, 4))), Short)
         End With
       End If
-L0:
+ErrExit:
       Exit Property
-L1:
-      Resume L0
+ErrHandler:
+      Resume ErrExit
     End Set
   End Property
   Public ReadOnly Property CTSHolding() As Boolean Implements clsIMSComm.CTSHolding
@@ -219,7 +219,7 @@ L1:
 
   Public Function IsMyCommPort(ByVal szPortName As String) As Boolean Implements clsIMSComm.IsMyCommPort
     Dim blnRet As Boolean
-    On Error GoTo L1
+    On Error GoTo ErrHandler
     ' Claims "COM1" to "COM256", with the prefix in any case. A non-numeric suffix, a number out
     ' of range, or one too large for CInt gives False; the last case goes through the error
     ' handler.
@@ -232,12 +232,12 @@ L1:
         End Select
       End If
     End If
-L0:
+ErrExit:
     IsMyCommPort = blnRet
     Exit Function
-L1:
+ErrHandler:
     blnRet = False
-    Resume L0
+    Resume ErrExit
   End Function
 
   ''' <summary>
@@ -260,13 +260,13 @@ L1:
   End Function
 
   ''' <summary>
-  ''' On event code 1004 an open port is closed and reopened before the event is forwarded, so
+  ''' On comEventFrame an open port is closed and reopened before the event is forwarded, so
   ''' listeners see the port already open again. Other events are forwarded unchanged.
   ''' </summary>
   Private Sub m_oMSComm_OnComm() Handles m_oMSComm.OnComm
     With Me.m_oMSComm
       If .PortOpen Then
-        If CInt(.CommEvent) = 1004 Then
+        If CInt(.CommEvent) = clsIMSComm.CommEventConstants.comEventFrame Then
           .PortOpen = False
           .PortOpen = True
         End If

@@ -28,8 +28,8 @@ Friend Class clsTimeout
   End Property
   Public ReadOnly Property IsTimeout() As Boolean
     Get
-      Dim m_bIsError As Boolean
-      On Error GoTo L1
+      Dim bIsError As Boolean
+      On Error GoTo ErrHandler
       Dim bIsTimeout As Boolean = True
       Dim iDeltaTime As Integer
       Dim lLastCheckTime As Integer
@@ -40,9 +40,9 @@ Friend Class clsTimeout
       ' 0x7FFFFFFF and expires at once.
       If lLastCheckTime < 0 Then
         If Me.m_lBeginTime < 0 Then
-          lLastCheckTimeDelta = CInt((lLastCheckTime And &H7FFFFFFF) - (Me.m_lBeginTime And &H7FFFFFFF))
+          lLastCheckTimeDelta = (lLastCheckTime And &H7FFFFFFF) - (Me.m_lBeginTime And &H7FFFFFFF)
         Else
-          lLastCheckTimeDelta = CInt(lLastCheckTime And &H7FFFFFFF) - Me.m_lBeginTime
+          lLastCheckTimeDelta = (lLastCheckTime And &H7FFFFFFF) - Me.m_lBeginTime
           If lLastCheckTimeDelta < 0 Then
             lLastCheckTimeDelta += &H7FFFFFFF
           Else
@@ -80,17 +80,17 @@ Friend Class clsTimeout
           Me.m_lDoEventTimer += iDeltaTime
         End If
       End If
-L0:
+ErrExit:
       Me.m_lBeginTime = System.Environment.TickCount
 
       IsTimeout = bIsTimeout
       Exit Property
 ' An error before the remaining time is judged returns True, so a failed check counts as timed
 ' out.
-L1:
-      If Not m_bIsError Then
-        m_bIsError = True
-        Resume L0
+ErrHandler:
+      If Not bIsError Then
+        bIsError = True
+        Resume ErrExit
       End If
       Resume Next
     End Get
