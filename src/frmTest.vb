@@ -302,7 +302,7 @@ Partial Friend Class frmTest
     End Sub
 
     Private Sub m_oGNet_OnComm() Handles m_oGNet.OnComm
-        On Error GoTo L1
+        On Error GoTo ErrHandler
         Static bIsRedim As Boolean
         ' Receive events only rearm the display countdown, and ring events are ignored. Every
         ' other line-change event is queued for AnalyzeEvent in arrival order.
@@ -311,22 +311,21 @@ Partial Friend Class frmTest
                 m_iReceiveDataTickCount = RS232_RECEIVE_TIMEOUT
             Case clsIMSComm.CommEventConstants.comEvRing
             Case Else
-                Dim iEvent As clsIMSComm.CommEventConstants = m_oGNet.CommEvent
-                m_iEvents(m_iEventCount) = iEvent
+                m_iEvents(m_iEventCount) = m_oGNet.CommEvent
                 m_iEventCount = m_iEventCount + 1
         End Select
-L0:     Exit Sub
+ErrExit: Exit Sub
 
 ' Error 9 is subscript out of range, meaning the event array is full. bIsRedim is Static, so the
 ' array grows at most once per form instance, to 4096 slots past the current count, and Resume
-' retries the failed store. A later overflow goes to L0 and that event is not stored.
-L1:     If Err.Number = 9 And Not (bIsRedim) Then
+' retries the failed store. A later overflow goes to ErrExit and that event is not stored.
+ErrHandler: If Err.Number = 9 And Not (bIsRedim) Then
             ReDim Preserve m_iEvents(m_iEventCount + 1 + 4095)
             bIsRedim = True
             Resume
         End If
 
-        Resume L0
+        Resume ErrExit
     End Sub
 
     Private Sub TimerReceive_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimerReceive.Tick
@@ -339,8 +338,8 @@ L1:     If Err.Number = 9 And Not (bIsRedim) Then
         Dim szMsg As String
         Dim szSource As String = Nothing
 
-        Dim bSumCheck, bLOBCCCheck As Boolean
-        Dim szNumber As String, iSum, iBCC As Integer
+        Dim bIsHexOK, bIsDecOK As Boolean
+        Dim szNumber As String, iHexCheck, iDecCheck As Integer
 
         bIsShowData = False
         iInterval = Me.TimerReceive.Interval
@@ -464,10 +463,10 @@ L1:     If Err.Number = 9 And Not (bIsRedim) Then
                         szNumber = System.Text.Encoding.Default.GetString(bInputData, iStart, iCount)
                         Select Case (m_szCheckMethod)
                             Case "SUM", "BCC"
-                                iSum = 0
-                                iBCC = 0
-                                bSumCheck = False
-                                bLOBCCCheck = False
+                                iHexCheck = 0
+                                iDecCheck = 0
+                                bIsHexOK = False
+                                bIsDecOK = False
                                 ' Every two-character pair except the last is accumulated, and after
                                 ' the loop iIndex points at the last pair, which is the check value.
                                 ' Example "0A050F": SUM is 0x0A+0x05 = 0x0F and BCC is 0x0A Xor 0x05 =
@@ -475,53 +474,53 @@ L1:     If Err.Number = 9 And Not (bIsRedim) Then
                                 For iIndex = 1 To iCount - 2 Step 2
                                     szMsg = Mid(szNumber, iIndex, 2)
 
-                                    If (iSum <> -1) Then
+                                    If (iHexCheck <> -1) Then
                                         Try
                                             Select Case (m_szCheckMethod)
                                                 Case "BCC"
-                                                    iSum = (iSum Xor (Val("&H" & szMsg))) And 255
+                                                    iHexCheck = (iHexCheck Xor (Val("&H" & szMsg))) And 255
                                                 Case Else
-                                                    iSum = (iSum + Val("&H" & szMsg)) And 255
+                                                    iHexCheck = (iHexCheck + Val("&H" & szMsg)) And 255
                                             End Select
                                         Catch ex As Exception
-                                            iSum = -1
+                                            iHexCheck = -1
                                         End Try
 
                                     End If
 
                                     ' This second accumulator reads the pairs with Val as decimal, and
                                     ' a match through it alone is reported "with DEC".
-                                    If (iBCC <> -1) Then
+                                    If (iDecCheck <> -1) Then
                                         Try
                                             Select Case (m_szCheckMethod)
                                                 Case "BCC"
-                                                    iBCC = (iBCC Xor Val(szMsg)) And 255
+                                                    iDecCheck = (iDecCheck Xor Val(szMsg)) And 255
                                                 Case Else
-                                                    iBCC = (iBCC + Val(szMsg)) And 255
+                                                    iDecCheck = (iDecCheck + Val(szMsg)) And 255
                                             End Select
                                         Catch ex As Exception
-                                            iBCC = -1
+                                            iDecCheck = -1
                                         End Try
                                     End If
                                 Next
                                 szMsg = Mid(szNumber, iIndex, 2)
                                 Try
-                                    If (iSum <> -1) Then
-                                        If Val("&H" & szMsg) = iSum Then
-                                            bSumCheck = True
+                                    If (iHexCheck <> -1) Then
+                                        If Val("&H" & szMsg) = iHexCheck Then
+                                            bIsHexOK = True
                                         Else
-                                            bSumCheck = False
+                                            bIsHexOK = False
                                         End If
                                     End If
                                 Catch ex As Exception
 
                                 End Try
                                 Try
-                                    If (iBCC <> -1) Then
-                                        If Val(szMsg) = iBCC Then
-                                            bLOBCCCheck = True
+                                    If (iDecCheck <> -1) Then
+                                        If Val(szMsg) = iDecCheck Then
+                                            bIsDecOK = True
                                         Else
-                                            bLOBCCCheck = False
+                                            bIsDecOK = False
                                         End If
                                     End If
                                 Catch ex As Exception
@@ -530,10 +529,10 @@ L1:     If Err.Number = 9 And Not (bIsRedim) Then
 
                                 ' Either the hex result or the decimal result turns the status green.
                                 ' The hex wording wins when both match.
-                                If bSumCheck Or bLOBCCCheck Then
-                                    If bSumCheck AndAlso bLOBCCCheck Then
+                                If bIsHexOK Or bIsDecOK Then
+                                    If bIsHexOK AndAlso bIsDecOK Then
                                         ShowMsg("=> Successful to check data!(" & m_szCheckMethod & " method)", Color.Blue, False, True)
-                                    ElseIf bSumCheck Then
+                                    ElseIf bIsHexOK Then
                                         ShowMsg("=> Successful to check data!(" & m_szCheckMethod & " method)", Color.Blue, False, True)
                                     Else
                                         ShowMsg("=> Successful to check data!(" & m_szCheckMethod & " method with DEC)", Color.Blue, False, True)
@@ -606,7 +605,7 @@ L1:     If Err.Number = 9 And Not (bIsRedim) Then
 
     Function AnalyzeEvent() As Boolean
         Dim iIndex As Integer
-        Dim bTmp As Byte
+        Dim bLRC As Byte
         Dim bDTR As Boolean, bRTS As Boolean, bCD As Boolean, bPrevRTS As Boolean, bIsOK As Boolean
         Dim sbWG As New System.Text.StringBuilder, sbTK As New System.Text.StringBuilder, sbTK2 As New System.Text.StringBuilder
         Dim szData As String, szTK2 As String
@@ -681,7 +680,7 @@ L1:     If Err.Number = 9 And Not (bIsRedim) Then
             ' Track bits must start with eight 0 bits, and GetTrackString must return text, which
             ' it does only when the LRC checks out.
             If (Strings.Left(m_szTKCode, 8) = New String("0"c, 8)) Then
-                szData = GetTrackString(m_szTKCode, bTmp)
+                szData = GetTrackString(m_szTKCode, bLRC)
                 If Len(szData) > 0 Then
                     AnalyzeEvent = True
                 End If
@@ -691,7 +690,7 @@ L1:     If Err.Number = 9 And Not (bIsRedim) Then
             If (Not (AnalyzeEvent)) Then
                 szTK2 = sbTK2.ToString
                 If (Strings.Left(szTK2, 8) = New String("0"c, 8)) Then
-                    szData = GetTrackString(szTK2, bTmp)
+                    szData = GetTrackString(szTK2, bLRC)
                     If Len(szData) > 0 Then
                         m_szTKRAWCode = szTK2
                         m_szTKCode = szTK2
@@ -713,11 +712,11 @@ L1:     If Err.Number = 9 And Not (bIsRedim) Then
         ClearEvents()
     End Function
 
-    Public Sub ShowMsg(ByRef szMsg As String, Optional ByVal bIsBefoareNewLine As Boolean = False, Optional ByVal bIsWithoutTime As Boolean = False)
-        ShowMsg(szMsg, Color.Black, bIsBefoareNewLine, bIsWithoutTime)
+    Public Sub ShowMsg(ByRef szMsg As String, Optional ByVal bIsBeforeNewLine As Boolean = False, Optional ByVal bIsWithoutTime As Boolean = False)
+        ShowMsg(szMsg, Color.Black, bIsBeforeNewLine, bIsWithoutTime)
     End Sub
 
-    Public Sub ShowMsg(ByRef szMsg As String, ByVal tColor As Color, Optional ByVal bIsBefoareNewLine As Boolean = False, Optional ByVal bIsWithoutTime As Boolean = False)
+    Public Sub ShowMsg(ByRef szMsg As String, ByVal tColor As Color, Optional ByVal bIsBeforeNewLine As Boolean = False, Optional ByVal bIsWithoutTime As Boolean = False)
         On Error Resume Next
         Dim iStart As Integer, iLFPos As Integer, szText As String
         With Me.RichTextBox1
@@ -745,7 +744,7 @@ L1:     If Err.Number = 9 And Not (bIsRedim) Then
                 End If
                 .SelectionStart = iStart
                 If iStart > 0 Then
-                    If bIsBefoareNewLine Then
+                    If bIsBeforeNewLine Then
                         If ((Strings.Right(szText, 2) = vbCrLf) = False) Then
                             .SelectedText = vbCrLf
                         End If
@@ -945,7 +944,7 @@ L1:     If Err.Number = 9 And Not (bIsRedim) Then
             End If
             If bIsOK Then
                 ' Len - 2 leaves the start and end characters out of the reported length.
-                ShowMsg(szEncodeType & " LRC=" & CStr(bLRC) & ", Len=" & CStr(Len(szMsg) - 2) & ", Decode Type = " & LastDecodeType & vbCrLf & "   Data=" & szMsg)
+                ShowMsg(szEncodeType & " LRC=" & bLRC & ", Len=" & (Len(szMsg) - 2) & ", Decode Type = " & LastDecodeType & vbCrLf & "   Data=" & szMsg)
                 Me.picStatus.Image = My.Resources.Resources.Green
             Else
                 If (LastError = Nothing) Then
