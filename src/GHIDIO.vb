@@ -232,7 +232,7 @@ Friend Class GHIDIO
     ''' bytes, and strings use the ANSI code page. A Byte() is passed through as the same array. Any
     ''' other type gives Nothing.
     ''' </summary>
-    Private Function m_bVarToBytes(ByRef vData As Object) As Byte()
+    Private Function VarToBytes(ByRef vData As Object) As Byte()
         Dim bData() As Byte = Nothing
         If TypeOf vData Is Byte Then
             ReDim bData(0)
@@ -514,7 +514,7 @@ Friend Class GHIDIO
         Set(ByVal Value As Object)
             ' Nothing is written for unsupported types, empty strings or empty arrays, or while
             ' the port is closed.
-            Dim bData() As Byte = m_bVarToBytes(Value)
+            Dim bData() As Byte = VarToBytes(Value)
             Dim iSize As Integer = BytesSize(bData)
             If iSize > 0 Then
                 If PortOpen Then ghidWrite(m_hGHID, bData)
@@ -624,7 +624,7 @@ Friend Class GHIDIO
     Public Property Settings() As String
         Get
             ' Only the baud rate is real. Parity, data and stop bits are always reported as N,8,1.
-            Return CStr(m_iBaudrate) & ",N,8,1"
+            Return m_iBaudrate & ",N,8,1"
         End Get
         Set(ByVal Value As String)
             Dim szTemp As String
@@ -778,16 +778,16 @@ ErrHandler:
     End Function
 
     Public Function EnumHIDPort(ByRef Index As String) As String
-        Dim iNo As Integer, szEGH As String
+        Dim iNo As Integer, szPrefix As String
         EnumHIDPort = Nothing
         If m_hGHID = 0 And m_bIsLoadGHIDDLL Then m_hGHID = ghidCreate(GHID_DEFAULT_VID, GHID_DEFAULT_PID)
         If m_hGHID Then
-            szEGH = DevicePrefix
+            szPrefix = DevicePrefix
             ' "prefix & N" with N from 1 to 256 maps to device index N - 1. For example, prefix &
             ' "3" gives index 2. Other forms and parse errors return Nothing.
-            If InStr(Index, szEGH, CompareMethod.Text) = 1 Then
+            If InStr(Index, szPrefix, CompareMethod.Text) = 1 Then
                 Try
-                    iNo = CInt(Mid(Index, Len(szEGH) + 1))
+                    iNo = CInt(Mid(Index, Len(szPrefix) + 1))
                     Select Case iNo
                         Case 1 To 256
                             EnumHIDPort = ghidEnumDevice(m_hGHID, iNo - 1)
@@ -902,7 +902,6 @@ ErrHandler:
                 ' failure or an empty reply.
                 If bResults(iSize - 1) = 0 Then iSize -= 1
                 If iSize > 0 Then
-                    szResult = Space(iSize)
                     szResult = System.Text.Encoding.Default.GetString(bResults, 0, iSize)
                 End If
             End If
@@ -964,21 +963,21 @@ ErrHandler:
                 ' When bit 0 is clear, bits 1 and 2 are ignored and PS/2 and HIDEx are both
                 ' reported as 1. The ByRef outputs are untouched on failure.
                 If bResults(0) And &H1 Then
-                    bSerial = &H1S
+                    bSerial = USB300SerialDirectConstants.USB300_SERIALTO_HIDEX
                     If bResults(0) And &H2 Then
-                        bPS2 = &H1S
+                        bPS2 = USB300PS2DirectConstants.USB300_PS2TO_KEYBD
                     Else
-                        bPS2 = &H0S
+                        bPS2 = USB300PS2DirectConstants.USB300_PS2TO_HIDEX
                     End If
                     If bResults(0) And &H4 Then
-                        bHIDEx = &H1S
+                        bHIDEx = USB300HIDDirectConstants.USB300_HIDEXTO_SERIAL
                     Else
-                        bHIDEx = &H0S
+                        bHIDEx = USB300HIDDirectConstants.USB300_HIDEXTO_PS2
                     End If
                 Else
-                    bSerial = &H0S
-                    bPS2 = &H1S
-                    bHIDEx = &H1S
+                    bSerial = USB300SerialDirectConstants.USB300_SERIALTO_KEYBD
+                    bPS2 = USB300PS2DirectConstants.USB300_PS2TO_KEYBD
+                    bHIDEx = USB300HIDDirectConstants.USB300_HIDEXTO_SERIAL
                 End If
             End If
         End If
