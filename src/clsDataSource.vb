@@ -196,9 +196,9 @@ Public Class clsDataSource
 				DoubleToByteBit(Index, iByte, iBit)
 				' Only 1 sets the bit; any other value, 2 included, clears it.
 				If bValue = 1 Then
-					m_bRegisters(iByte) = CByte(m_bRegisters(iByte) Or m_bBitMasks(iBit))
+					m_bRegisters(iByte) = m_bRegisters(iByte) Or m_bBitMasks(iBit)
 				Else
-					m_bRegisters(iByte) = CByte(m_bRegisters(iByte) And m_bNotBitMasks(iBit))
+					m_bRegisters(iByte) = m_bRegisters(iByte) And m_bNotBitMasks(iBit)
 				End If
 				RaiseEvent OnValueChanged(Me)
 			Catch ex As Exception
@@ -222,9 +222,9 @@ Public Class clsDataSource
 				Dim iBit, iByte As Integer
 				DoubleToByteBit(Index, iByte, iBit)
 				If bValue Then
-					m_bRegisters(iByte) = CByte(m_bRegisters(iByte) Or m_bBitMasks(iBit))
+					m_bRegisters(iByte) = m_bRegisters(iByte) Or m_bBitMasks(iBit)
 				Else
-					m_bRegisters(iByte) = CByte(m_bRegisters(iByte) And m_bNotBitMasks(iBit))
+					m_bRegisters(iByte) = m_bRegisters(iByte) And m_bNotBitMasks(iBit)
 				End If
 				RaiseEvent OnValueChanged(Me)
 			Catch ex As Exception
@@ -264,44 +264,44 @@ Public Class clsDataSource
 			Dim bMask_Rit As Byte
 			Dim vResult() As Byte = Nothing
 			Dim nPtr As Integer
-			Dim iBitLft, iByteLft As Integer
-			Dim iBitRit, iByteRit As Integer
-			DoubleToByteBit(Index, iByteLft, iBitLft)
-			DoubleToByteBit(Count, iByteRit, iBitRit)
+			Dim iBitStart, iByteStart As Integer
+			Dim iBitCount, iByteCount As Integer
+			DoubleToByteBit(Index, iByteStart, iBitStart)
+			DoubleToByteBit(Count, iByteCount, iBitCount)
 			' On byte boundaries this is a plain copy. A Count below one byte returns Nothing, and
 			' a copy out of range leaves the array zero-filled.
-			If (iBitLft = 0) AndAlso (iBitRit = 0) Then
-				If (iByteRit > 0) Then
-					ReDim vResult(iByteRit - 1)
+			If (iBitStart = 0) AndAlso (iBitCount = 0) Then
+				If (iByteCount > 0) Then
+					ReDim vResult(iByteCount - 1)
 					Try
-						Array.Copy(m_bRegisters, iByteLft, vResult, 0, iByteRit)
+						Array.Copy(m_bRegisters, iByteStart, vResult, 0, iByteCount)
 					Catch ex As Exception
 					End Try
 				End If
 			Else
-				If iBitRit = 0 Then
-					ReDim vResult(iByteRit - 1)
+				If iBitCount = 0 Then
+					ReDim vResult(iByteCount - 1)
 				Else
-					ReDim vResult(iByteRit)
+					ReDim vResult(iByteCount)
 				End If
-				Dim iBitMax As Integer = 8 - iBitLft
+				Dim iBitMax As Integer = 8 - iBitStart
 				' Total bits to move; Count 1.4 gives 8 + 4 = 12.
-				Dim iLenBits As Integer = (iByteRit << 3) + iBitRit
-				bMask_Slf = CByte((1 << iBitLft) - 1)
+				Dim iLenBits As Integer = (iByteCount << 3) + iBitCount
+				bMask_Slf = CByte((1 << iBitStart) - 1)
 				bMask_Rit = CByte(255 - bMask_Slf)
-				Dim iByteSlf As Integer = iByteLft
-				If iBitLft = 0 Then
+				Dim iByteIndex As Integer = iByteStart
+				If iBitStart = 0 Then
 					For nPtr = 0 To vResult.Length - 1
 						Try
 							If iLenBits > 7 Then
-								vResult(nPtr) = m_bRegisters(iByteSlf)
+								vResult(nPtr) = m_bRegisters(iByteIndex)
 								iLenBits -= 8
-								iByteSlf += 1
+								iByteIndex += 1
 							ElseIf (iLenBits > 0) Then
 								' For the last partial byte, keep only the remaining low bits; 5
 								' bits gives mask 0x1F.
 								bMask_Slf = CByte((1 << iLenBits) - 1)
-								vResult(nPtr) = CByte(m_bRegisters(iByteSlf) And bMask_Slf)
+								vResult(nPtr) = m_bRegisters(iByteIndex) And bMask_Slf
 							Else
 								Exit For
 							End If
@@ -311,28 +311,28 @@ Public Class clsDataSource
 					Next
 				Else
 					' Each result byte takes the top iBitMax bits of one register byte, shifted
-					' down, and the low iBitLft bits of the next, shifted up. With Index 2.4 and
+					' down, and the low iBitStart bits of the next, shifted up. With Index 2.4 and
 					' Count 1.0, bits 4 to 7 of byte 2 become bits 0 to 3, and bits 0 to 3 of byte
 					' 3 become bits 4 to 7.
 					For nPtr = 0 To vResult.Length - 1
 						Try
 							If iLenBits < iBitMax Then
-								bMask_Rit = CByte(((1 << iLenBits) - 1) << iBitLft)
-								vResult(nPtr) = CByte((m_bRegisters(iByteSlf) And bMask_Rit) >> (iBitLft And 7))
+								bMask_Rit = CByte(((1 << iLenBits) - 1) << iBitStart)
+								vResult(nPtr) = (m_bRegisters(iByteIndex) And bMask_Rit) >> (iBitStart And 7)
 								iLenBits = 0
 							Else
-								vResult(nPtr) = CByte(m_bRegisters(iByteSlf) >> (iBitLft And 7))
+								vResult(nPtr) = m_bRegisters(iByteIndex) >> (iBitStart And 7)
 								iLenBits -= iBitMax
 							End If
-							iByteSlf += 1
+							iByteIndex += 1
 							If iLenBits > 0 Then
-								If iLenBits < iBitLft Then
+								If iLenBits < iBitStart Then
 									bMask_Slf = CByte((1 << iLenBits) - 1)
-									vResult(nPtr) = CByte(vResult(nPtr) Or CByte((m_bRegisters(iByteSlf) And bMask_Slf) << (iBitMax And 7)))
+									vResult(nPtr) = vResult(nPtr) Or ((m_bRegisters(iByteIndex) And bMask_Slf) << (iBitMax And 7))
 									iLenBits = 0
 								Else
-									vResult(nPtr) = CByte(vResult(nPtr) Or CByte(m_bRegisters(iByteSlf) << (iBitMax And 7)))
-									iLenBits -= iBitLft
+									vResult(nPtr) = vResult(nPtr) Or (m_bRegisters(iByteIndex) << (iBitMax And 7))
+									iLenBits -= iBitStart
 								End If
 							End If
 						Catch ex3 As Exception
@@ -351,21 +351,21 @@ Public Class clsDataSource
 			Dim bMask_Rit As Byte
 			Dim bNewValue As Byte
 			Dim nPtr As Integer
-			Dim iBitLft, iByteLft As Integer
-			Dim iBitRit, iByteRit As Integer
-			DoubleToByteBit(Index, iByteLft, iBitLft)
-			DoubleToByteBit(Count, iByteRit, iBitRit)
-			If (iBitLft = 0) AndAlso (iBitRit = 0) Then
-				If (iByteRit > 0) Then
+			Dim iBitStart, iByteStart As Integer
+			Dim iBitCount, iByteCount As Integer
+			DoubleToByteBit(Index, iByteStart, iBitStart)
+			DoubleToByteBit(Count, iByteCount, iBitCount)
+			If (iBitStart = 0) AndAlso (iBitCount = 0) Then
+				If (iByteCount > 0) Then
 					Try
-						If bValues.Length < iByteRit Then ReDim Preserve bValues(iByteRit - 1)
-						For nPtr = 0 To iByteRit - 1
-							If bValues(nPtr) <> m_bRegisters(iByteLft + nPtr) Then
+						If bValues.Length < iByteCount Then ReDim Preserve bValues(iByteCount - 1)
+						For nPtr = 0 To iByteCount - 1
+							If bValues(nPtr) <> m_bRegisters(iByteStart + nPtr) Then
 								bValueChanged = True
 								Exit For
 							End If
 						Next
-						Array.Copy(bValues, 0, m_bRegisters, iByteLft, iByteRit)
+						Array.Copy(bValues, 0, m_bRegisters, iByteStart, iByteCount)
 						If bValueChanged Then
 							RaiseEvent OnValueChanged(Me)
 						End If
@@ -373,28 +373,28 @@ Public Class clsDataSource
 					End Try
 				End If
 			Else
-				Dim iBitMax As Integer = 8 - iBitLft
-				Dim iLenBits As Integer = (iByteRit << 3) + iBitRit
+				Dim iBitMax As Integer = 8 - iBitStart
+				Dim iLenBits As Integer = (iByteCount << 3) + iBitCount
 				' bMask_Slf keeps the register bits below the field start and bMask_Rit those from
 				' the start upward, so only bits inside the field are replaced.
-				bMask_Slf = CByte((1 << iBitLft) - 1)
+				bMask_Slf = CByte((1 << iBitStart) - 1)
 				bMask_Rit = CByte(255 - bMask_Slf)
-				Dim iByteSlf As Integer = iByteLft
-				If (iBitLft = 0) Then
+				Dim iByteIndex As Integer = iByteStart
+				If (iBitStart = 0) Then
 					For nPtr = 0 To bValues.Length - 1
 						Try
 							If iLenBits > 7 Then
-								If m_bRegisters(iByteSlf) <> bValues(nPtr) Then bValueChanged = True
-								m_bRegisters(iByteSlf) = bValues(nPtr)
+								If m_bRegisters(iByteIndex) <> bValues(nPtr) Then bValueChanged = True
+								m_bRegisters(iByteIndex) = bValues(nPtr)
 								iLenBits -= 8
-								iByteSlf += 1
+								iByteIndex += 1
 							ElseIf (iLenBits > 0) Then
 								bMask_Slf = CByte((1 << iLenBits) - 1)
 								bMask_Rit = CByte(255 - bMask_Slf)
 								' iBitMax is 8 on this path, so And 7 makes the shift zero.
-								bNewValue = CByte((m_bRegisters(iByteSlf) And bMask_Rit) Or ((bValues(nPtr) >> (iBitMax And 7)) And bMask_Slf))
-								If m_bRegisters(iByteSlf) <> bNewValue Then bValueChanged = True
-								m_bRegisters(iByteSlf) = bNewValue
+								bNewValue = (m_bRegisters(iByteIndex) And bMask_Rit) Or ((bValues(nPtr) >> (iBitMax And 7)) And bMask_Slf)
+								If m_bRegisters(iByteIndex) <> bNewValue Then bValueChanged = True
+								m_bRegisters(iByteIndex) = bNewValue
 								iLenBits = 0
 							Else
 								Exit For
@@ -405,38 +405,38 @@ Public Class clsDataSource
 					Next
 				Else
 					' This mirrors the getter. The low iBitMax bits of each value byte fill the
-					' register byte from iBitLft upward, and its high bits go into the low bits of
+					' register byte from iBitStart upward, and its high bits go into the low bits of
 					' the next register byte.
 					For nPtr = 0 To bValues.Length - 1
 						If iLenBits <= 0 Then Exit For
 						Try
 							If iLenBits < iBitMax Then
-								bMask_Rit = CByte(((1 << iLenBits) - 1) << iBitLft)
+								bMask_Rit = CByte(((1 << iLenBits) - 1) << iBitStart)
 								bMask_Slf = CByte(255 - bMask_Rit)
-								bNewValue = CByte((m_bRegisters(iByteSlf) And bMask_Slf) Or ((bValues(nPtr) << (iBitLft And 7)) And bMask_Rit))
-								If m_bRegisters(iByteSlf) <> bNewValue Then bValueChanged = True
-								m_bRegisters(iByteSlf) = CByte(bNewValue)
+								bNewValue = (m_bRegisters(iByteIndex) And bMask_Slf) Or ((bValues(nPtr) << (iBitStart And 7)) And bMask_Rit)
+								If m_bRegisters(iByteIndex) <> bNewValue Then bValueChanged = True
+								m_bRegisters(iByteIndex) = bNewValue
 								iLenBits = 0
 							Else
-								bNewValue = CByte((m_bRegisters(iByteSlf) And bMask_Slf) Or (bValues(nPtr) << (iBitLft And 7)))
-								If m_bRegisters(iByteSlf) <> bNewValue Then bValueChanged = True
-								m_bRegisters(iByteSlf) = CByte(bNewValue)
+								bNewValue = (m_bRegisters(iByteIndex) And bMask_Slf) Or (bValues(nPtr) << (iBitStart And 7))
+								If m_bRegisters(iByteIndex) <> bNewValue Then bValueChanged = True
+								m_bRegisters(iByteIndex) = bNewValue
 								iLenBits -= iBitMax
 							End If
-							iByteSlf += 1
+							iByteIndex += 1
 							If iLenBits > 0 Then
-								If iLenBits < iBitLft Then
+								If iLenBits < iBitStart Then
 									bMask_Slf = CByte((1 << iLenBits) - 1)
 									bMask_Rit = CByte(255 - bMask_Slf)
-									bNewValue = CByte((m_bRegisters(iByteSlf) And bMask_Rit) Or ((bValues(nPtr) >> (iBitMax And 7)) And bMask_Slf))
-									If m_bRegisters(iByteSlf) <> bNewValue Then bValueChanged = True
-									m_bRegisters(iByteSlf) = CByte(bNewValue)
+									bNewValue = (m_bRegisters(iByteIndex) And bMask_Rit) Or ((bValues(nPtr) >> (iBitMax And 7)) And bMask_Slf)
+									If m_bRegisters(iByteIndex) <> bNewValue Then bValueChanged = True
+									m_bRegisters(iByteIndex) = bNewValue
 									iLenBits = 0
 								Else
-									bNewValue = CByte((m_bRegisters(iByteSlf) And bMask_Rit) Or (bValues(nPtr) >> (iBitMax And 7)))
-									If m_bRegisters(iByteSlf) <> bNewValue Then bValueChanged = True
-									m_bRegisters(iByteSlf) = CByte(bNewValue)
-									iLenBits -= iBitLft
+									bNewValue = (m_bRegisters(iByteIndex) And bMask_Rit) Or (bValues(nPtr) >> (iBitMax And 7))
+									If m_bRegisters(iByteIndex) <> bNewValue Then bValueChanged = True
+									m_bRegisters(iByteIndex) = bNewValue
+									iLenBits -= iBitStart
 								End If
 							End If
 						Catch ex3 As Exception
@@ -469,16 +469,12 @@ Public Class clsDataSource
 			Dim nResult As Byte
 			Try
 				nResult = bResult(0)
-				bResult = Nothing
 			Catch ex As Exception
 			End Try
 			Return nResult
 		End Get
 		Set(ByVal value As Byte)
-			Dim vBytes(0) As Byte
-			vBytes(0) = value
-			RegisterBytes(Index, Count) = vBytes
-			vBytes = Nothing
+			RegisterBytes(Index, Count) = New Byte() {value}
 		End Set
 	End Property
 	''' <summary>
@@ -492,15 +488,12 @@ Public Class clsDataSource
 			Try
 				If bResult.Length < 2 Then ReDim Preserve bResult(1)
 				nResult = System.BitConverter.ToUInt16(bResult, 0)
-				bResult = Nothing
 			Catch ex As Exception
 			End Try
 			Return CUShort(nResult)
 		End Get
 		Set(ByVal nValue As UShort)
-			Dim vBytes() As Byte = System.BitConverter.GetBytes(nValue)
-			RegisterBytes(Index, Count) = vBytes
-			vBytes = Nothing
+			RegisterBytes(Index, Count) = System.BitConverter.GetBytes(nValue)
 		End Set
 	End Property
 	Public Property RegisterUShort(ByVal Index As Double, ByVal Optional Count As Double = 2) As UShort
@@ -510,15 +503,12 @@ Public Class clsDataSource
 			Try
 				If bResult.Length < 2 Then ReDim Preserve bResult(1)
 				nResult = System.BitConverter.ToUInt16(bResult, 0)
-				bResult = Nothing
 			Catch ex As Exception
 			End Try
 			Return CUShort(nResult)
 		End Get
 		Set(ByVal nValue As UShort)
-			Dim vBytes() As Byte = System.BitConverter.GetBytes(nValue)
-			RegisterBytes(Index, Count) = vBytes
-			vBytes = Nothing
+			RegisterBytes(Index, Count) = System.BitConverter.GetBytes(nValue)
 		End Set
 	End Property
 
@@ -533,15 +523,12 @@ Public Class clsDataSource
 			Try
 				If bResult.Length < 4 Then ReDim Preserve bResult(3)
 				nResult = System.BitConverter.ToInt32(bResult, 0)
-				bResult = Nothing
 			Catch ex As Exception
 			End Try
 			Return nResult
 		End Get
 		Set(ByVal iValue As Integer)
-			Dim vBytes() As Byte = System.BitConverter.GetBytes(iValue)
-			RegisterBytes(Index, Count) = vBytes
-			vBytes = Nothing
+			RegisterBytes(Index, Count) = System.BitConverter.GetBytes(iValue)
 		End Set
 	End Property
 	Public Property RegisterInteger(ByVal Index As Double, ByVal Optional Count As Double = 4) As Integer
@@ -551,15 +538,12 @@ Public Class clsDataSource
 			Try
 				If bResult.Length < 4 Then ReDim Preserve bResult(3)
 				nResult = System.BitConverter.ToInt32(bResult, 0)
-				bResult = Nothing
 			Catch ex As Exception
 			End Try
 			Return nResult
 		End Get
 		Set(ByVal iValue As Integer)
-			Dim vBytes() As Byte = System.BitConverter.GetBytes(iValue)
-			RegisterBytes(Index, Count) = vBytes
-			vBytes = Nothing
+			RegisterBytes(Index, Count) = System.BitConverter.GetBytes(iValue)
 		End Set
 	End Property
 
@@ -589,7 +573,6 @@ Public Class clsDataSource
 				If nLength > 0 Then
 					szResult = System.Text.Encoding.Default.GetString(vBytes, 0, nLength)
 				End If
-				vBytes = Nothing
 			Catch ex As Exception
 			End Try
 			Return szResult
@@ -608,7 +591,6 @@ Public Class clsDataSource
 				End If
 				' This overload writes the buffer directly and raises no OnValueChanged.
 				Array.Copy(bBytes, 0, m_bRegisters, Index, Count)
-				bBytes = Nothing
 			Catch ex As Exception
 			End Try
 		End Set
@@ -633,7 +615,6 @@ Public Class clsDataSource
 				If nLength > 0 Then
 					szResult = System.Text.Encoding.Default.GetString(vBytes, 0, nLength)
 				End If
-				vBytes = Nothing
 			Catch ex As Exception
 			End Try
 			Return szResult
@@ -651,7 +632,6 @@ Public Class clsDataSource
 					Next
 				End If
 				RegisterBytes(Index, Count) = bBytes
-				bBytes = Nothing
 			Catch ex As Exception
 			End Try
 		End Set
