@@ -775,7 +775,7 @@ Public Class clsINIFile
                                     ByRef oKeyNames As Collections.Specialized.StringCollection, _
                                     ByRef oKeyValues As Collections.Specialized.StringCollection, _
                                     Optional ByVal szKeyPrefix As String = Nothing) As Boolean
-        Dim bMasterSectionyCheck As Boolean = False
+        Dim bIsKeyPrefixCheck As Boolean = False
         Dim bValid As Boolean
         Dim SearchIndex As Integer
         Dim iIndexPrv, iIndex As Integer
@@ -800,7 +800,7 @@ Public Class clsINIFile
         ' Trim turns Nothing into an empty string, so leaving out szKeyPrefix turns off the prefix
         ' filter.
         szKeyPrefix = Trim(szKeyPrefix)
-        If szKeyPrefix.Length > 0 Then bMasterSectionyCheck = True
+        If szKeyPrefix.Length > 0 Then bIsKeyPrefixCheck = True
         ' Unlike GetKeyValue, an empty szSectionName is passed on as is, not replaced by the
         ' remembered section.
         If Me.m_oTextFile.OpenFile = True AndAlso Me.FindSection(szSectionName) = True Then
@@ -847,7 +847,7 @@ Public Class clsINIFile
                     End If
 
                     bValid = True
-                    If bMasterSectionyCheck = True Then
+                    If bIsKeyPrefixCheck = True Then
                         ' The key must start with the prefix, ignoring case; a match further
                         ' inside the key is rejected.
                         SearchIndex = InStr(szKeyname, szKeyPrefix, vbTextCompare)
@@ -867,7 +867,7 @@ Public Class clsINIFile
                                 oKeyNames.Add(szKeyname)
                             End If
                             EnumSectionKeys = True
-                        Catch misexption As Exception
+                        Catch ex As Exception
 
                             EnumSectionKeys = False
                             Exit Do

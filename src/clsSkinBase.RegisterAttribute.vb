@@ -13,7 +13,7 @@ Public Class RegisterAttribute
         Private m_bTrueValue As Boolean
         Private m_iMinValue As Integer
         Private m_iMaxValue As Integer
-        Private m_iMaxByteLength As Integer
+        Private m_iMaxTextLength As Integer
         Private m_iTextFormat As iTextFormatConstants
         Private m_oSourceType As Type
         Private m_oSourceOption As Type
@@ -50,8 +50,7 @@ Public Class RegisterAttribute
             m_bTrueValue = TrueValue
             m_iMinValue = MinValue
             m_iMaxValue = MaxValue
-            ' MaxTextLength is kept in m_iMaxByteLength.
-            m_iMaxByteLength = MaxTextLength
+            m_iMaxTextLength = MaxTextLength
             m_iTextFormat = TextFormat
             ' Created with Activator.CreateInstance, so it needs a public parameterless
             ' constructor. The converters need a clsValuesSource. The enum-string accessors need a
@@ -121,10 +120,10 @@ Public Class RegisterAttribute
 
         Public Property MaxTextLength() As Integer
             Get
-                Return m_iMaxByteLength
+                Return m_iMaxTextLength
             End Get
             Set(ByVal Value As Integer)
-                m_iMaxByteLength = Value
+                m_iMaxTextLength = Value
             End Set
         End Property
 
