@@ -36,8 +36,6 @@ Public Class clsSkin2
     <Browsable(False)> _
     Default Public Overrides Property Propertys(ByVal szPropertyName As String) As Object
         Get
-            Dim oNothing As Object = Nothing
-
             Try
                 ' The name must match a key the base class put in m_oMyProperties. A missing key
                 ' or a failing GetValue returns Nothing instead of raising.
@@ -46,7 +44,7 @@ Public Class clsSkin2
 
             End Try
 
-            Return oNothing
+            Return Nothing
         End Get
         Set(ByVal value As Object)
             Try
@@ -108,9 +106,9 @@ Public Class clsSkin2
             ' Only 0 and 255 are ever written here, so a register value other than these two still
             ' reads as False and is replaced by 255 on the next False write.
             If Value = True Then
-                RegisterByte("NumberInKeypad") = CByte(0)
+                RegisterByte("NumberInKeypad") = 0
             Else
-                RegisterByte("NumberInKeypad") = CByte(255)
+                RegisterByte("NumberInKeypad") = 255
             End If
         End Set
     End Property
@@ -195,9 +193,9 @@ Public Class clsSkin2
                 If Value = iEnableDisableConstants.Disable Then
                     ' Disable writes 255 and Enable writes 0, so these are not the enum's own
                     ' integer values (Disable = 0, Enable = 1).
-                    RegisterByte("OutputCardType") = CByte(RS232_OUTPUT_INTERFACE)
+                    RegisterByte("OutputCardType") = RS232_OUTPUT_INTERFACE
                 Else
-                    RegisterByte("OutputCardType") = CByte(0)
+                    RegisterByte("OutputCardType") = 0
                 End If
             Catch ex As Exception
 
@@ -656,8 +654,6 @@ Public Class clsSkin2
 
 
         Public Overrides Function ConvertTo(ByRef oContext As System.ComponentModel.ITypeDescriptorContext, ByRef oCulture As System.Globalization.CultureInfo, ByRef oValue As Object, ByRef oDestinationType As System.Type) As Object
-            Dim oValueNothing As Object = Nothing
-
             If oDestinationType Is GetType(String) Then
                 If TypeOf oValue Is clsMifare1KIDFilterOptions Then
                     ' The instance shown in the grid is remembered here so a later ConvertFrom can
@@ -672,7 +668,7 @@ Public Class clsSkin2
 
             ' Any destination type other than String yields Nothing, even though CanConvertTo
             ' answers True for every type.
-            Return oValueNothing
+            Return Nothing
         End Function
 
         Public Overrides Function CanConvertFrom(ByRef oContext As System.ComponentModel.ITypeDescriptorContext, ByRef oSourceType As System.Type) As Boolean
@@ -680,8 +676,6 @@ Public Class clsSkin2
         End Function
 
         Public Overrides Function ConvertFrom(ByRef oContext As System.ComponentModel.ITypeDescriptorContext, ByRef oCulture As System.Globalization.CultureInfo, ByRef oValue As Object) As Object
-            Dim oValueNothing As Object = Nothing
-
             If TypeOf oValue Is String Then
                 ' Parsing only happens for rows in the "ID Filter" category, which the
                 ' Mifare1KFilter property carries. Renaming that category makes this return
@@ -726,7 +720,7 @@ Public Class clsSkin2
                 End If
             End If
 
-            Return oValueNothing
+            Return Nothing
         End Function
 
     End Class
@@ -838,8 +832,6 @@ Public Class clsSkin2
 
 
         Public Overrides Function ConvertTo(ByRef oContext As System.ComponentModel.ITypeDescriptorContext, ByRef oCulture As System.Globalization.CultureInfo, ByRef oValue As Object, ByRef oDestinationType As System.Type) As Object
-            Dim oValueNothing As Object = Nothing
-
             If oDestinationType Is GetType(String) Then
                 If TypeOf oValue Is clsMifare4KIDFilterOptions Then
                     m_oIDFilter = oValue
@@ -848,7 +840,7 @@ Public Class clsSkin2
                 End If
             End If
 
-            Return oValueNothing
+            Return Nothing
         End Function
 
         Public Overrides Function CanConvertFrom(ByRef oContext As System.ComponentModel.ITypeDescriptorContext, ByRef oSourceType As System.Type) As Boolean
@@ -856,8 +848,6 @@ Public Class clsSkin2
         End Function
 
         Public Overrides Function ConvertFrom(ByRef oContext As System.ComponentModel.ITypeDescriptorContext, ByRef oCulture As System.Globalization.CultureInfo, ByRef oValue As Object) As Object
-            Dim oValueNothing As Object = Nothing
-
             If TypeOf oValue Is String Then
                 ' Parsing only happens in the "ID Filter" category. Fields are taken in the order
                 ' DEC start, DEC length, HEX start, HEX length, non-numeric ones are skipped, and
@@ -891,7 +881,7 @@ Public Class clsSkin2
                 End If
             End If
 
-            Return oValueNothing
+            Return Nothing
         End Function
     End Class
 
@@ -1002,8 +992,6 @@ Public Class clsSkin2
 
 
         Public Overrides Function ConvertTo(ByRef oContext As System.ComponentModel.ITypeDescriptorContext, ByRef oCulture As System.Globalization.CultureInfo, ByRef oValue As Object, ByRef oDestinationType As System.Type) As Object
-            Dim oValueNothing As Object = Nothing
-
             If oDestinationType Is GetType(String) Then
                 If TypeOf oValue Is clsMifareUltraLightIDFilterOptions Then
                     m_oIDFilter = oValue
@@ -1012,7 +1000,7 @@ Public Class clsSkin2
                 End If
             End If
 
-            Return oValueNothing
+            Return Nothing
         End Function
 
         Public Overrides Function CanConvertFrom(ByRef oContext As System.ComponentModel.ITypeDescriptorContext, ByRef oSourceType As System.Type) As Boolean
@@ -1020,8 +1008,6 @@ Public Class clsSkin2
         End Function
 
         Public Overrides Function ConvertFrom(ByRef oContext As System.ComponentModel.ITypeDescriptorContext, ByRef oCulture As System.Globalization.CultureInfo, ByRef oValue As Object) As Object
-            Dim oValueNothing As Object = Nothing
-
             If TypeOf oValue Is String Then
                 ' Parsing follows the same rules as the other filter classes: the category must be
                 ' "ID Filter", up to four fields are read in DEC/HEX start-then-length order, and
@@ -1055,7 +1041,7 @@ Public Class clsSkin2
                 End If
             End If
 
-            Return oValueNothing
+            Return Nothing
         End Function
 
     End Class
@@ -1166,8 +1152,6 @@ Public Class clsSkin2
 
 
         Public Overrides Function ConvertTo(ByRef oContext As System.ComponentModel.ITypeDescriptorContext, ByRef oCulture As System.Globalization.CultureInfo, ByRef oValue As Object, ByRef oDestinationType As System.Type) As Object
-            Dim oValueNothing As Object = Nothing
-
             If oDestinationType Is GetType(String) Then
                 If TypeOf oValue Is clsEM125KIDFilterOptions Then
                     m_oIDFilter = oValue
@@ -1176,7 +1160,7 @@ Public Class clsSkin2
                 End If
             End If
 
-            Return oValueNothing
+            Return Nothing
         End Function
 
         Public Overrides Function CanConvertFrom(ByRef oContext As System.ComponentModel.ITypeDescriptorContext, ByRef oSourceType As System.Type) As Boolean
@@ -1184,8 +1168,6 @@ Public Class clsSkin2
         End Function
 
         Public Overrides Function ConvertFrom(ByRef oContext As System.ComponentModel.ITypeDescriptorContext, ByRef oCulture As System.Globalization.CultureInfo, ByRef oValue As Object) As Object
-            Dim oValueNothing As Object = Nothing
-
             If TypeOf oValue Is String Then
                 ' Parsing follows the same rules as the other filter classes: the category must be
                 ' "ID Filter", up to four fields are read in order, and m_oIDFilter is reused when
@@ -1219,7 +1201,7 @@ Public Class clsSkin2
                 End If
             End If
 
-            Return oValueNothing
+            Return Nothing
         End Function
 
     End Class
@@ -1331,8 +1313,6 @@ Public Class clsSkin2
 
 
         Public Overrides Function ConvertTo(ByRef oContext As System.ComponentModel.ITypeDescriptorContext, ByRef oCulture As System.Globalization.CultureInfo, ByRef oValue As Object, ByRef oDestinationType As System.Type) As Object
-            Dim oValueNothing As Object = Nothing
-
             If oDestinationType Is GetType(String) Then
                 If TypeOf oValue Is clsFelicaIDFilterOptions Then
                     m_oIDFilter = oValue
@@ -1341,7 +1321,7 @@ Public Class clsSkin2
                 End If
             End If
 
-            Return oValueNothing
+            Return Nothing
         End Function
 
         Public Overrides Function CanConvertFrom(ByRef oContext As System.ComponentModel.ITypeDescriptorContext, ByRef oSourceType As System.Type) As Boolean
@@ -1349,8 +1329,6 @@ Public Class clsSkin2
         End Function
 
         Public Overrides Function ConvertFrom(ByRef oContext As System.ComponentModel.ITypeDescriptorContext, ByRef oCulture As System.Globalization.CultureInfo, ByRef oValue As Object) As Object
-            Dim oValueNothing As Object = Nothing
-
             If TypeOf oValue Is String Then
                 ' Parsing follows the same rules as the other filter classes: the category must be
                 ' "ID Filter", up to four fields are read in order, and non-numeric fields are
@@ -1384,7 +1362,7 @@ Public Class clsSkin2
                 End If
             End If
 
-            Return oValueNothing
+            Return Nothing
         End Function
     End Class
 #End Region

@@ -31,7 +31,7 @@ Public Class clsSkin2A : Inherits clsSkin2
     ''' a data source is attached.
     ''' </summary>
     <TypeConverter(GetType(clsMultiplePropertyConverter))> _
-    <RegisterAttribute(0, 1, Nothing, 0, 0, 0, RegisterAttribute.iTextFormatConstants.TEXT_NONE, True, Nothing, Nothing, True, SourceType:=GetType(clsScanCardOptions))> _
+    <RegisterAttribute(SourceType:=GetType(clsScanCardOptions))> _
     <Description("Scan Card Options")> _
     Public Class clsScanCardOptions : Inherits clsSkinBase.clsMultipleProperty
         Dim m_iEM125K As clsSkin2.iEnableDisableConstants
@@ -70,7 +70,7 @@ Public Class clsSkin2A : Inherits clsSkin2
         ''' same register, told apart by the fraction.
         ''' </summary>
         <Category("General"), _
-        RegisterAttribute(0, 1, Nothing, 0, 0, 0, RegisterAttribute.iTextFormatConstants.TEXT_NONE, True, Nothing, Nothing, True, Register:=&H84, RegisterCount:=0.1, DefaultValue:=True, TrueValue:=True), _
+        RegisterAttribute(Register:=&H84, RegisterCount:=0.1, DefaultValue:=True, TrueValue:=True), _
         Description("Scan Card EM125K")> _
         Public Property EM125K() As clsSkin2.iEnableDisableConstants
             Get
@@ -94,7 +94,7 @@ Public Class clsSkin2A : Inherits clsSkin2
             End Set
         End Property
 
-        <RegisterAttribute(0, 1, Nothing, 0, 0, 0, RegisterAttribute.iTextFormatConstants.TEXT_NONE, True, Nothing, Nothing, True, Register:=132.1, RegisterCount:=0.1, DefaultValue:=True, TrueValue:=True), _
+        <RegisterAttribute(Register:=132.1, RegisterCount:=0.1, DefaultValue:=True, TrueValue:=True), _
         Description("Scan Card ISO 1443A Mifare"), _
         Category("General")> _
         Public Property Mifare() As clsSkin2.iEnableDisableConstants
@@ -117,7 +117,7 @@ Public Class clsSkin2A : Inherits clsSkin2
         End Property
 
         <Category("General"), _
-        RegisterAttribute(0, 1, Nothing, 0, 0, 0, RegisterAttribute.iTextFormatConstants.TEXT_NONE, True, Nothing, Nothing, True, Register:=132.2, RegisterCount:=0.1, DefaultValue:=True, TrueValue:=True), _
+        RegisterAttribute(Register:=132.2, RegisterCount:=0.1, DefaultValue:=True, TrueValue:=True), _
         Description("Scan Card Felica")> _
         Public Property Felica() As clsSkin2.iEnableDisableConstants
             Get

@@ -13,7 +13,7 @@ Public Class clsSkin2B : Inherits clsSkin2
     ''' &amp;HFF "MSB First (Default)" entry.
     ''' </summary>
     <Description("Output ID Order (LSB First or MSB First)")> _
-    <RegisterAttribute(0, 1, Nothing, 0, 0, 0, RegisterAttribute.iTextFormatConstants.TEXT_NONE, True, Nothing, Nothing, True, Register:=137, RegisterCount:=1, DefaultValue:=255, SourceType:=GetType(clsOutputIDOrderSource))> _
+    <RegisterAttribute(Register:=137, RegisterCount:=1, DefaultValue:=255, SourceType:=GetType(clsOutputIDOrderSource))> _
     <TypeConverter(GetType(clsValuesConverter))> _
     <Category("HIDIO")> _
     <DisplayName("Output ID Order")> _

@@ -11,7 +11,7 @@ Public Class clsSkin2C : Inherits clsSkin2
     ''' <summary>
     ''' &amp;HD0 is 208. Default 255 is the &amp;HFF entry, "CR+LF".
     ''' </summary>
-    <RegisterAttribute(0, 1, Nothing, 0, 0, 0, RegisterAttribute.iTextFormatConstants.TEXT_NONE, True, Nothing, Nothing, True, Register:=&HD0, RegisterCount:=1, DefaultValue:=255, SourceType:=GetType(clsDelimiterSource))> _
+    <RegisterAttribute(Register:=&HD0, RegisterCount:=1, DefaultValue:=255, SourceType:=GetType(clsDelimiterSource))> _
      <Category("HIDIO")> _
      <TypeConverter(GetType(clsValuesConverter))> _
      <Description("Delimiter")> _
@@ -63,7 +63,7 @@ Public Class clsSkin2C : Inherits clsSkin2
     ''' </summary>
     <Category("HIDIO")> _
     <DisplayName("Output ID Order")> _
-    <RegisterAttribute(0, 1, Nothing, 0, 0, 0, RegisterAttribute.iTextFormatConstants.TEXT_NONE, True, Nothing, Nothing, True, Register:=&H89, RegisterCount:=1, DefaultValue:=255, SourceType:=GetType(clsOutputIDOrderSource))> _
+    <RegisterAttribute(Register:=&H89, RegisterCount:=1, DefaultValue:=255, SourceType:=GetType(clsOutputIDOrderSource))> _
     <TypeConverter(GetType(clsValuesConverter))> _
     <Description("Output ID Order (LSB First or MSB First)")> _
     Public Property OutputIDOrder() As String

@@ -30,7 +30,7 @@ Public Class clsSkin2C_Manufacturer : Inherits clsSkin2C
     ''' </summary>
     <Description("Scan Card Options")> _
     <TypeConverter(GetType(clsMultiplePropertyConverter))> _
-    <RegisterAttribute(0, 1, Nothing, 0, 0, 0, RegisterAttribute.iTextFormatConstants.TEXT_NONE, True, Nothing, Nothing, True, SourceType:=GetType(clsScanCardOptions))> _
+    <RegisterAttribute(SourceType:=GetType(clsScanCardOptions))> _
     Public Class clsScanCardOptions : Inherits clsSkinBase.clsMultipleProperty
         Dim m_iEM125K As clsSkin2.iEnableDisableConstants
         Dim m_iMifare As clsSkin2.iEnableDisableConstants
@@ -65,7 +65,7 @@ Public Class clsSkin2C_Manufacturer : Inherits clsSkin2C
         ''' share one register, distinguished by the fraction.
         ''' </summary>
         <Category("General"), _
-        RegisterAttribute(0, 1, Nothing, 0, 0, 0, RegisterAttribute.iTextFormatConstants.TEXT_NONE, True, Nothing, Nothing, True, Register:=&H84, RegisterCount:=0.1, DefaultValue:=True, TrueValue:=True), _
+        RegisterAttribute(Register:=&H84, RegisterCount:=0.1, DefaultValue:=True, TrueValue:=True), _
         Description("Scan Card EM125K")> _
         Public Property EM125K() As clsSkin2.iEnableDisableConstants
             Get
@@ -88,7 +88,7 @@ Public Class clsSkin2C_Manufacturer : Inherits clsSkin2C
             End Set
         End Property
 
-        <RegisterAttribute(0, 1, Nothing, 0, 0, 0, RegisterAttribute.iTextFormatConstants.TEXT_NONE, True, Nothing, Nothing, True, Register:=132.1, RegisterCount:=0.1, DefaultValue:=True, TrueValue:=True), _
+        <RegisterAttribute(Register:=132.1, RegisterCount:=0.1, DefaultValue:=True, TrueValue:=True), _
         Category("General"), _
         Description("Scan Card ISO 1443A Mifare")> _
         Public Property Mifare() As clsSkin2.iEnableDisableConstants
@@ -112,7 +112,7 @@ Public Class clsSkin2C_Manufacturer : Inherits clsSkin2C
 
         <Category("General"), _
         Description("Scan Card Felica"), _
-        RegisterAttribute(0, 1, Nothing, 0, 0, 0, RegisterAttribute.iTextFormatConstants.TEXT_NONE, True, Nothing, Nothing, True, Register:=132.2, RegisterCount:=0.1, DefaultValue:=True, TrueValue:=True)> _
+        RegisterAttribute(Register:=132.2, RegisterCount:=0.1, DefaultValue:=True, TrueValue:=True)> _
         Public Property Felica() As clsSkin2.iEnableDisableConstants
             Get
                 If MyBase.IsHasDataSource Then

@@ -96,16 +96,16 @@ Public Class clsSkin3
 					.AddItem(30, "030 - RS")
 					.AddItem(31, "031 - US")
 					.AddItem(32, "032 - (SP)")
-					Dim X As Integer
-					For X = 33 To 126
+					Dim iIndex As Integer
+					For iIndex = 33 To 126
 						' Printable characters 33 to 126 are shown as the glyph itself, e.g. "065
 						' - A".
-						.AddItem(X, Format(X, "000 - ") & Chr(X))
+						.AddItem(iIndex, Format(iIndex, "000 - ") & Chr(iIndex))
 					Next
-					For X = 127 To 254
+					For iIndex = 127 To 254
 						' Codes 127 to 254 are shown as two hex digits, e.g. 127 gives
 						' Right(Hex(383), 2) = "7F".
-						.AddItem(X, Format(X, "000 - &H") & Right(Hex(256 + X), 2))
+						.AddItem(iIndex, Format(iIndex, "000 - &H") & Right(Hex(256 + iIndex), 2))
 					Next
 				End With
 			End If
