@@ -59,7 +59,7 @@ Friend Module modAutoID
         strData = Chr(&H7F) & strData & Chr(&H7F)
         For nLoop = 1 To Len(strData)
             bytChar = CByte(Asc(Mid(strData, nLoop, 1)) And &H7F)
-            bytBCC = CByte(bytBCC Xor bytChar)
+            bytBCC = bytBCC Xor bytChar
             ' Adding &H80 forces at least 8 bits out of ToBitStrRev, so Left(...,7) always yields
             ' exactly 7 data bits. Example: 5 becomes "10100001", kept as "1010000".
             GetJIS2Data = GetJIS2Data & Left(ToBitStrRev(&H80 + bytChar), 7) & GetPty(bytChar, 0)
@@ -85,7 +85,7 @@ Friend Module modAutoID
             ' Characters outside &H20..&H5F are folded in by the mask, not rejected, so 'a'
             ' encodes the same as '!'.
             bytChar = CByte((Asc(Mid(strData, nLoop, 1)) - &H20) And &H3F)
-            bytBCC = CByte(bytBCC Xor bytChar)
+            bytBCC = bytBCC Xor bytChar
             Get7BitData = Get7BitData & Left(ToBitStrRev(&H40 + bytChar), 6) & GetPty(bytChar)
         Next
 
@@ -107,7 +107,7 @@ Friend Module modAutoID
         strData = ";" & strData & "?"
         For nLoop = 1 To Len(strData)
             bytChar = CByte((Asc(Mid(strData, nLoop, 1)) - &H30) And &HF)
-            bytBCC = CByte(bytBCC Xor bytChar)
+            bytBCC = bytBCC Xor bytChar
             GetABAData = GetABAData & Left(ToBitStrRev(&H10 + bytChar), 4) & GetPty(bytChar)
         Next
 
@@ -138,7 +138,7 @@ Friend Module modAutoID
                 ' Walking from the last data bit back to the first makes the first bit the least
                 ' significant. Example: "11010" has data "1101", giving 11, which is ';'.
                 For nLoop = nLen - 1 To 1 Step -1
-                    bValue *= CByte(2)
+                    bValue *= 2
                     If (Mid(szBits, nLoop, 1) = "1") Then
                         bValue = bValue + 1
                         bPty = bPty + 1
@@ -175,10 +175,10 @@ Friend Module modAutoID
     Public Function GetTrackString(szTKData As String, ByRef bCalcLRC As Byte) As String
 
         Dim bRet As Boolean, bLRC As Byte, bIsBCC As Boolean, bIsCheck As Boolean, szChr As String
-        Dim nIndex As Integer, szLast As String, nIndex2 As Integer, szBits As String, nReaded As Integer
+        Dim nIndex As Integer, szLast As String, nIndex2 As Integer, szBits As String, nCharBits As Integer
 
         szBits = Nothing
-        nReaded = 0
+        nCharBits = 0
         ' Leading zero bits are preamble; decoding starts at the first 1.
         nIndex = InStr(1, szTKData, "1", CompareMethod.Text)
         LastDecodeType = Nothing
@@ -188,7 +188,7 @@ Friend Module modAutoID
 
             For nLoop As Short = 1 To 4
                 szLast = Nothing
-                nReaded = 0
+                nCharBits = 0
                 bLRC = 0
                 Select Case nLoop
                     Case 1 'JIS2
@@ -202,7 +202,7 @@ Friend Module modAutoID
                         ' end pattern exists. It need not sit on a character boundary; the decode
                         ' loop decides where the data ends.
                         If nIndex > 8 Then
-                            nReaded = 8
+                            nCharBits = 8
                             LastDecodeType = "JIS2"
                         End If
                         ' JIS2 starts and ends with the same &H7F, so bIsCheck records whether the
@@ -216,7 +216,7 @@ Friend Module modAutoID
                             nIndex = 0
                         End If
                         If nIndex > 7 Then
-                            nReaded = 7
+                            nCharBits = 7
                             LastDecodeType = "7Bit"
                         End If
                         bIsCheck = True
@@ -228,27 +228,27 @@ Friend Module modAutoID
                             nIndex = 0
                         End If
                         If nIndex > 5 Then
-                            nReaded = 5
+                            nCharBits = 5
                             LastDecodeType = "ABA"
                         End If
                         bIsCheck = True
                     Case 4 'UserDefine
-                        nReaded = Len(szMagneticSS)
+                        nCharBits = Len(szMagneticSS)
                         nIndex = InStr(1, szTKData, szMagneticSS, CompareMethod.Text)
                         If nIndex = 1 Then
-                            nIndex = InStr(nIndex + nReaded, szTKData, szMagneticES, CompareMethod.Text)
+                            nIndex = InStr(nIndex + nCharBits, szTKData, szMagneticES, CompareMethod.Text)
                         Else
                             nIndex = 0
                         End If
-                        If nIndex > nReaded Then
+                        If nIndex > nCharBits Then
                             LastDecodeType = "UserDefine"
                         Else
-                            nReaded = 0
+                            nCharBits = 0
                         End If
                 End Select
-                If nReaded > 0 Then
-                    For nIndex2 = 1 To Len(szTKData) Step nReaded
-                        szBits = Mid(szTKData, nIndex2, nReaded)
+                If nCharBits > 0 Then
+                    For nIndex2 = 1 To Len(szTKData) Step nCharBits
+                        szBits = Mid(szTKData, nIndex2, nCharBits)
                         ' Once bIsBCC is set, the next chunk is the LRC. XORing it into the
                         ' running value gives 0 when it matches.
                         If ChkTKData(szBits, szChr, bLRC) Then
@@ -274,7 +274,7 @@ Friend Module modAutoID
                                         bIsBCC = True
                                     End If
                                 Else
-                                    If nReaded = 8 Then
+                                    If nCharBits = 8 Then
                                         If szChr = Chr(&H7F) Then
                                             If Not bIsCheck Then
                                                 bIsCheck = True
@@ -293,7 +293,7 @@ Friend Module modAutoID
                             End If
                         Else
                             If bIsBCC Then
-                                If Len(szBits) = nReaded Then
+                                If Len(szBits) = nCharBits Then
                                     LastError = "LRC Parity Error!(" & szLast & "), LRC=" & szBits
                                     Exit For
                                 Else
@@ -303,7 +303,7 @@ Friend Module modAutoID
                             Else
                                 ' Data parity or length errors leave bIsBCC False, so the next
                                 ' format is still tried.
-                                If Len(szBits) = nReaded Then
+                                If Len(szBits) = nCharBits Then
                                     LastError = "Data Parity Error!"
                                 Else
                                     LastError = "Data too short!"
@@ -334,7 +334,7 @@ Friend Module modAutoID
     Public Function CheckWiegand(szCode As String, Optional bIsNoParity As Boolean = False) As Boolean
 
         Dim bIsEvenP As Boolean, bIsOddP As Boolean
-        Dim nHalf As [Object], nIndex As [Object], szChar As String
+        Dim nHalf As Integer, nIndex As Integer, szChar As String
         Dim nLen As Integer = Len(szCode)
 
         If bIsNoParity And nLen > 0 Then
@@ -390,7 +390,7 @@ Friend Module modAutoID
                 BitToValue <<= 1
                 Select Case Mid(szBits, i, 1)
                     Case "1"
-                        BitToValue = BitToValue Or CInt(1)
+                        BitToValue = BitToValue Or 1
                     Case "0"
                     Case Else
                         ' The shift made for this character is taken back.
@@ -403,7 +403,7 @@ Friend Module modAutoID
                 BitToValue <<= 1
                 Select Case Mid(szBits, i, 1)
                     Case "1"
-                        BitToValue = BitToValue Or CInt(1)
+                        BitToValue = BitToValue Or 1
                     Case "0"
                     Case Else
                         BitToValue >>= 1
