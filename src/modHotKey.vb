@@ -257,9 +257,7 @@ Module modHotKey
 
         Dim lIndex As Integer
         Dim lAscii As Integer
-        Dim szTemp As String
 
-        szTemp = Trim(szName)
         lAscii = Asc(szName)
         For lIndex = 0 To UBound(m_tKeyTable)
             If (StrComp(m_tKeyTable(lIndex).szName, szName, CompareMethod.Text) = 0) Then
@@ -278,9 +276,6 @@ Module modHotKey
 
         Dim lIndex As Integer
         Dim lScanCode As Integer
-        Dim szTemp As String
-
-        szTemp = Trim(szName)
 
         lScanCode = Asc(szName)
         For lIndex = 0 To UBound(m_tKeyTable)
@@ -300,9 +295,6 @@ Module modHotKey
 
         Dim lIndex As Integer
         Dim iKeyCode As Keys
-        Dim szTemp As String
-
-        szTemp = Trim(szName)
 
         iKeyCode = Asc(szName)
         For lIndex = 0 To UBound(m_tKeyTable)
@@ -428,10 +420,10 @@ Module modHotKey
         Dim bBuffer() As Byte
         Dim nComboKeyLen As Integer
         Dim bIsCombineKey As Boolean
-        Dim bIsControlKey As Boolean
-        Dim bIsSurfixKey As Boolean
-        Dim bIsTempComboOptionKey As Boolean
-        Dim bIsModifierKey As Boolean
+        Dim bIsPlusHeld As Boolean
+        Dim bIsSuffixKey As Boolean
+        Dim bIsEmitKey As Boolean
+        Dim bIsKeyDown As Boolean
         Dim bKey As Byte
         Dim szKey As String
         Dim sHotKey As String
@@ -457,39 +449,37 @@ Module modHotKey
                     ReDim bBuffer(nLen)
                     sBuffer = New StringBuilder()
                     bIsCombineKey = False
-                    bIsSurfixKey = False
-                    bIsControlKey = False
-                    ' Passed to StringToKey as bIsKeyDown, so True makes the next modifier a
-                    ' press.
-                    bIsModifierKey = True
-                    sHotKey = sHotKey
+                    bIsSuffixKey = False
+                    bIsPlusHeld = False
+                    ' Passed to StringToKey, so True makes the next modifier a press.
+                    bIsKeyDown = True
 
                     ' Runs one pass past the end with szKey set to Nothing, so a name still held
                     ' in sBuffer is emitted.
                     For i = 1 To nLen + 1
-                        bIsTempComboOptionKey = False
+                        bIsEmitKey = False
                         If (i > nLen) Then
                             szKey = Nothing
                             If (sBuffer.Length > 0) Then
-                                bIsTempComboOptionKey = True
+                                bIsEmitKey = True
                             End If
                         Else
                             szKey = Mid(sHotKey, i, 1)
                             Select Case szKey
                                 ' A zero character opens a name just as "{" does.
                                 Case "{", ChrW(0)
-                                    bIsSurfixKey = False
+                                    bIsSuffixKey = False
                                     bIsCombineKey = True
                                 Case "}"
                                     If (bIsCombineKey) Then
-                                        bIsSurfixKey = True
+                                        bIsSuffixKey = True
                                         ' A "+" before this name marked a release, so the closed
                                         ' modifier is emitted with the release bit. "A+{Left
                                         ' Ctrl}" therefore ends with &HAA.
-                                        If (bIsControlKey) Then
-                                            bIsModifierKey = False
-                                            bIsControlKey = False
-                                            bIsTempComboOptionKey = True
+                                        If (bIsPlusHeld) Then
+                                            bIsKeyDown = False
+                                            bIsPlusHeld = False
+                                            bIsEmitKey = True
                                             szKey = Nothing
                                         Else
                                             ' A non-modifier name is emitted at once. A modifier
@@ -498,15 +488,15 @@ Module modHotKey
                                             szName = sBuffer.ToString()
                                             bKey = StringToKey(szName, True)
                                             If IsModifierKey(bKey) = False Then
-                                                bIsModifierKey = True
-                                                bIsTempComboOptionKey = True
+                                                bIsKeyDown = True
+                                                bIsEmitKey = True
                                                 szKey = Nothing
                                             End If
                                         End If
                                     Else
                                         ' A "}" outside a name is the literal character and is
                                         ' looked up by its code, 125.
-                                        bKey = StringToKey(szKey, bIsModifierKey)
+                                        bKey = StringToKey(szKey, bIsKeyDown)
                                         bBuffer(nComboKeyLen) = bKey
                                         nComboKeyLen = nComboKeyLen + 1
                                     End If
@@ -514,9 +504,9 @@ Module modHotKey
                                     If (bIsCombineKey) Then
                                         ' A "+" straight after a closed name only separates it
                                         ' from the next key, and the name is emitted as a press.
-                                        If (bIsSurfixKey) Then
-                                            bIsModifierKey = True
-                                            bIsTempComboOptionKey = True
+                                        If (bIsSuffixKey) Then
+                                            bIsKeyDown = True
+                                            bIsEmitKey = True
                                             szKey = Nothing
                                         Else
                                             ' Inside a name, such as "Keypad +", the "+" is part
@@ -524,32 +514,32 @@ Module modHotKey
                                             sBuffer.Append(szKey)
                                         End If
                                     Else
-                                        ' Elsewhere, a "+" is held in bIsControlKey until the
+                                        ' Elsewhere, a "+" is held in bIsPlusHeld until the
                                         ' next character decides its meaning.
-                                        bIsControlKey = True
+                                        bIsPlusHeld = True
                                     End If
                                 Case Else
                                     If (bIsCombineKey) Then
-                                        If (bIsSurfixKey) Then
+                                        If (bIsSuffixKey) Then
                                             ' Any character straight after a closed modifier name
                                             ' also ends that name, so "{Left Shift}a" gives &HA0
                                             ' then 65.
-                                            bIsTempComboOptionKey = True
+                                            bIsEmitKey = True
                                         Else
                                             sBuffer.Append(szKey)
                                         End If
                                     Else
                                         ' A held "+" followed by a plain character is a literal
                                         ' plus key, so "{Enter}A+B" gives 13, 65, 43, 66.
-                                        If (bIsControlKey) Then
+                                        If (bIsPlusHeld) Then
                                             szName = "+"
-                                            bKey = StringToKey(szName, bIsModifierKey)
+                                            bKey = StringToKey(szName, bIsKeyDown)
                                             bBuffer(nComboKeyLen) = bKey
                                             nComboKeyLen = nComboKeyLen + 1
-                                            bIsControlKey = False
+                                            bIsPlusHeld = False
 
                                         End If
-                                        bKey = StringToKey(szKey, bIsModifierKey)
+                                        bKey = StringToKey(szKey, bIsKeyDown)
                                         bBuffer(nComboKeyLen) = bKey
                                         nComboKeyLen = nComboKeyLen + 1
                                     End If
@@ -558,21 +548,21 @@ Module modHotKey
 
                         ' Emits the pending name, then the current character if szKey is still
                         ' set. szKey was cleared wherever the character only acted as a delimiter.
-                        If bIsTempComboOptionKey Then
+                        If bIsEmitKey Then
                             If sBuffer.Length > 0 Then
                                 szName = sBuffer.ToString()
-                                bKey = StringToKey(szName, bIsModifierKey)
+                                bKey = StringToKey(szName, bIsKeyDown)
                                 bBuffer(nComboKeyLen) = bKey
                                 nComboKeyLen = nComboKeyLen + 1
                                 sBuffer = New StringBuilder()
                                 ' A release counts for this name alone; the next modifier is a
                                 ' press again.
-                                bIsModifierKey = True
+                                bIsKeyDown = True
                             End If
-                            bIsSurfixKey = False
+                            bIsSuffixKey = False
                             bIsCombineKey = False
                             If (Len(szKey) > 0) Then
-                                bBuffer(nComboKeyLen) = StringToKey(szKey, bIsModifierKey)
+                                bBuffer(nComboKeyLen) = StringToKey(szKey, bIsKeyDown)
                                 nComboKeyLen = nComboKeyLen + 1
                             End If
                         End If
