@@ -96,7 +96,7 @@ Partial Public Class clsSkinBase
             End Set
         End Property
 
-#Region "Byte"
+#Region "Bit"
         Protected Property RegisterBit(ByVal szPropertyName As String) As Byte
             Get
                 Return clsSkinBase.RegisterBit(GetRegisterAttribute(szPropertyName), _
